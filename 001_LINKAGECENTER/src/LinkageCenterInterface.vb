@@ -32,7 +32,7 @@ Public Class LinkageCenterInterface
     ''' before every request.
     ''' </summary>
     Dim SID As String = "LINKAGECENTERINTERFACING" & Process.GetCurrentProcess.Id.ToString
-    Dim LogPath As String = "C:\MINOTOInterfacing\lanvabexinsterchange\lanvabexalinkage\bin\log\"
+    Dim LogPath As String = "C:\MINOTOInterfacing\lanvabexinsterchange\lanvabexalinkage\bin\log\".Replace("\"c, System.IO.Path.DirectorySeparatorChar)
     ''' <summary>
     ''' This default name is fixed when the instance is created. It is used only until a get method
     ''' replaces it through buildLogFile.

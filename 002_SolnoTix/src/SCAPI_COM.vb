@@ -2,7 +2,7 @@
 ''' Module-wide state shared by every caller in the process. m_atr is replaced by each Open_Reader
 ''' call that gets past GetCardStatus.
 ''' </summary>
-Module SCAPI_COM
+Public Module SCAPI_COM
     Public m_atr As String
     Public m_card_type As Integer
     Public m_share_data As Integer
@@ -48,14 +48,14 @@ Module SCAPI_COM
 
     Public Declare Function LicenseManager Lib "scapi_ope.dll" (ByRef status As Integer) As Short
     Public Declare Function SetDebugOption Lib "scapi_ope.dll" (ByVal debug_level As Integer) As Short
-    Public Declare Function ListReader Lib "scapi_ope.dll" (ByRef List_Reader As String, ByRef status As Integer) As Short
-    Public Declare Function OpenReader Lib "scapi_ope.dll" (ByRef reader_name As String, ByRef status As Integer) As Short
+    Public Declare Function ListReader Lib "scapi_ope.dll" (ByVal List_Reader As String, ByRef status As Integer) As Short
+    Public Declare Function OpenReader Lib "scapi_ope.dll" (ByVal reader_name As String, ByRef status As Integer) As Short
     Public Declare Function CloseReader Lib "scapi_ope.dll" Alias "CloseReader" () As Short
-    Public Declare Function GetCardStatus Lib "scapi_ope.dll" (ByRef atr As String, ByRef atrLen As Integer, _
+    Public Declare Function GetCardStatus Lib "scapi_ope.dll" (ByVal atr As String, ByRef atrLen As Integer, _
          ByVal timeOut As Integer, ByRef cardType As Integer, ByRef status As Integer) As Short
     Public Declare Function SelectApplet Lib "scapi_ope.dll" (ByRef aid As Byte, ByVal aid_size As Integer, ByRef status As Integer) As Short
-    Public Declare Function GetCardInfo Lib "scapi_ope.dll" (ByRef card_sn As String, ByRef chip As String, ByRef os As String, _
-                                                             ByRef pre_perso As String, ByRef perso As String, ByRef status As Integer) As Short
+    Public Declare Function GetCardInfo Lib "scapi_ope.dll" (ByVal card_sn As String, ByVal chip As String, ByVal os As String, _
+                                                             ByVal pre_perso As String, ByVal perso As String, ByRef status As Integer) As Short
 
     ''' <summary>
     ''' Lists reader names. On failure it returns the native rc, copies status to err_code and

@@ -1,4 +1,4 @@
-Module SCAPI_OPE
+Public Module SCAPI_OPE
     ''' <summary>
     ''' Each applet state is a single bit: 4, 8, 128.
     ''' </summary>
@@ -50,8 +50,8 @@ Module SCAPI_OPE
     Public Declare Function GetInfoACM Lib "scapi_ope.dll" (ByRef version As String, ByRef auth_status As Integer, ByRef status As Integer) As Short
     Public Declare Function GetInfoTemplate Lib "scapi_ope.dll" (ByRef version As String, ByRef status As Integer, ByRef share_data As String, ByRef p3 As Integer) As Short
     Public Declare Function VerifyPIN Lib "scapi_ope.dll" (ByVal pin_id As Integer, ByVal share_data As Integer, ByRef try_remain As Integer, ByRef status As Integer) As Short
-    Public Declare Function ReadData Lib "scapi_ope.dll" (ByVal block_id As Integer, ByVal offset As Integer, ByVal data_size As Integer, ByRef data_buf As String, ByRef status As Integer) As Short
-    Public Declare Function GetMatchStatus Lib "scapi_ope.dll" (ByVal req_type As Integer, ByVal req_mode As Integer, ByRef in_buf As String, ByVal in_size As Integer, ByRef out_buf As String, ByRef out_size As Integer, ByRef match_stt As Integer, ByRef status As Integer) As Short
+    Public Declare Function ReadData Lib "scapi_ope.dll" (ByVal block_id As Integer, ByVal offset As Integer, ByVal data_size As Integer, ByVal data_buf As String, ByRef status As Integer) As Short
+    Public Declare Function GetMatchStatus Lib "scapi_ope.dll" (ByVal req_type As Integer, ByVal req_mode As Integer, ByVal in_buf As String, ByVal in_size As Integer, ByVal out_buf As String, ByRef out_size As Integer, ByRef match_stt As Integer, ByRef status As Integer) As Short
     Public Declare Function SwitchAuthorize Lib "scapi_ope.dll" (ByRef status As Integer) As Short
     Public Declare Function DerivePIN Lib "scapi_ope.dll" (ByRef pin As String, ByVal pin_len As Integer, ByRef dpin As String, ByRef dpin_len As Integer) As Short
 

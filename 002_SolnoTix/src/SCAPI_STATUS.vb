@@ -2,7 +2,7 @@
 ''' rc values are zero or negative and say which layer failed. The status that comes with them is
 ''' that layer's own code and is read according to rc.
 ''' </summary>
-Module SCAPI_STATUS
+Public Class SCAPI_STATUS
     Public Const SCAPI_SUCCESS As Short = 0
     Public Const SCAPI_FAILED As Short = -1
     Public Const SCAPI_SCARD_FAILED As Short = -2
@@ -91,7 +91,7 @@ Module SCAPI_STATUS
     ''' name. The BIOCARDAPI_, ENCODING_ and CID_NOT_FOUND codes fall through to UNKNOWN ERROR.
     ''' Every branch assigns txt, so the 100 spaces are never returned.
     ''' </summary>
-    Public Function GetSCAPIErrText(ByVal status As Integer) As String
+    Public Shared Function GetSCAPIErrText(ByVal status As Integer) As String
         Dim txt As String = Space(100)
 
         Select Case status
@@ -165,7 +165,7 @@ Module SCAPI_STATUS
     ''' Maps a status that came with rc = SAS_FAILED. The SW_SERVICE_ codes (&amp;H6AF1 to
     ''' &amp;H6AF4) are not listed and give UNKNOWN ERROR.
     ''' </summary>
-    Public Function GetSASErrText(ByVal status As Integer) As String
+    Public Shared Function GetSASErrText(ByVal status As Integer) As String
         Dim txt As String = Space(100)
 
         Select Case status
@@ -228,7 +228,7 @@ Module SCAPI_STATUS
     ''' Always throws, because no branch returns normally, so call it only after a failed rc. The
     ''' message text must be kept in step with error_text.
     ''' </summary>
-    Public Sub error_msg(ByVal function_name As String, ByVal rc As Short, ByVal status As Integer)
+    Public Shared Sub error_msg(ByVal function_name As String, ByVal rc As Short, ByVal status As Integer)
 
         Select Case rc
             Case SCAPI_FAILED
@@ -258,7 +258,7 @@ Module SCAPI_STATUS
     ''' has no possible-reason lines. An empty string is never returned, since Case Else covers
     ''' every other rc.
     ''' </summary>
-    Public Function error_text(ByVal function_name As String, ByVal rc As Short, ByVal status As Integer) As String
+    Public Shared Function error_text(ByVal function_name As String, ByVal rc As Short, ByVal status As Integer) As String
         Dim err_str As String = ""
         Select Case rc
             Case SCAPI_FAILED
@@ -281,4 +281,43 @@ Module SCAPI_STATUS
         Return err_str
 
     End Function
-End Module
+
+    ''' <summary>
+    ''' Maps an AMI transport status ("0" to "3") to text. Any other code is read as a registry return
+    ''' code by ShowErrIkno.
+    ''' </summary>
+    Public Shared Function ShowErrRenlanex(ByVal status As String) As String
+        Select Case status.Trim
+            Case "0"
+                Return "SUCCESS"
+            Case "1"
+                Return "REQUEST CODE NOT SUPPORTED"
+            Case "2"
+                Return "REGISTRY NOT AVAILABLE"
+            Case "3"
+                Return "REPLY BUFFER TOO SMALL"
+            Case Else
+                Return ShowErrIkno(status)
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' Maps the five-digit return code of a registry reply (random, authentication and lookups) to text.
+    ''' </summary>
+    Public Shared Function ShowErrIkno(ByVal returnCode As String) As String
+        Select Case returnCode.Trim
+            Case "00000"
+                Return "SUCCESS"
+            Case "00101"
+                Return "DATA NOT FOUND"
+            Case "00201"
+                Return "INVALID AUTHENTICATION KEY"
+            Case "00202"
+                Return "RANDOM NOT ISSUED"
+            Case "00301"
+                Return "INVALID REQUEST"
+            Case Else
+                Return "UNKNOWN ERROR"
+        End Select
+    End Function
+End Class

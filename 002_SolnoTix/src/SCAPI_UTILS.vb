@@ -1,7 +1,7 @@
 Imports System
 Imports System.Runtime.InteropServices
 
-Module SCAPI_UTILS
+Public Module SCAPI_UTILS
 
 	''' <summary>
 	''' Declare with no Ansi, Unicode or Auto keyword marshals these String buffers as ANSI text.

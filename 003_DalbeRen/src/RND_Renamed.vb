@@ -1,4 +1,4 @@
-Module RND_Renamed
+Public Module RND_Renamed
 #Region "Request Service Arguments"
 	Public m_sname As String
 	Public m_hname As String
@@ -263,6 +263,9 @@ Module RND_Renamed
 	Public Declare Function AMI_REQUEST Lib "AMI32.DLL" (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.VBByRefStr)> ByRef HOSTNAME As String, ByRef send_data As GetPOP, ByRef send_size As Integer, ByRef reply_data As ReplyHouse, ByRef reply_max As Integer, ByRef reply_size As Integer, ByRef TimeLimit As Integer, ByRef status As Integer) As Short
 	Public Declare Function AMI_REQUEST Lib "AMI32.DLL" (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.VBByRefStr)> ByRef HOSTNAME As String, ByRef send_data As GetPOP, ByRef send_size As Integer, ByRef reply_data As ReplyEnglishName, ByRef reply_max As Integer, ByRef reply_size As Integer, ByRef TimeLimit As Integer, ByRef status As Integer) As Short
 	Public Declare Function AMI_REQUEST Lib "AMI32.DLL" (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.VBByRefStr)> ByRef HOSTNAME As String, ByRef send_data As GetPOP, ByRef send_size As Integer, ByRef reply_data As ReplyPopImage, ByRef reply_max As Integer, ByRef reply_size As Integer, ByRef TimeLimit As Integer, ByRef status As Integer) As Short
+	' The one-string requests (5000, 6000) of LINKAGECENTER: the reply bytes go to reply_data.
+	Public Declare Function AMI_REQUEST Lib "AMI32.DLL" (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.VBByRefStr)> ByRef HOSTNAME As String, ByVal send_data As String, ByRef send_size As Integer, ByVal reply_data As IntPtr, ByRef reply_max As Integer, ByRef reply_size As Integer, ByRef TimeLimit As Integer, ByRef status As Integer) As Short
+	Public Declare Function AMI_SESSION Lib "AMI32.DLL" (ByVal session_name As String, ByRef name_size As Integer) As Short
 #End Region
 
 	''' <summary>
@@ -308,6 +311,7 @@ Module RND_Renamed
 		' it makes is copied back into HostName. All other arguments are also ByRef, so the DLL
 		' receives their addresses.
 		ret = AMI_REQUEST(HostName, msg1, reply_imax, msg, reply_max, reply_size, TimeLimit, status)
+		rc = ret
 		' The reply fields are read whatever ret and status say. Callers should check the returned
 		' code and ProcessReturnxCheck before using the random.
 		m_random_bin = byte2str(msg.xxx)

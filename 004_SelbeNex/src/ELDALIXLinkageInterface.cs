@@ -10,13 +10,13 @@ namespace SelbeNex
     {
         public ELDALIXLinkageInterface()
         {
-            Get("/", parameters =>
+            Get["/"] = parameters =>
             {
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to root");
                 return "Linkage Center Web service Hosting";
-            });
+            };
 
-            Get("/linkagepersoninformation", parameters =>
+            Get["/linkagepersoninformation"] = parameters =>
             {
                 Console.WriteLine("*********************************************************************************************");
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to linkagepersoninformation");
@@ -54,10 +54,10 @@ namespace SelbeNex
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Send response.");
                 Console.WriteLine("---------------------------------------------------------------------------------------------");
                 return Response.AsJson(result, HttpStatusCode.OK);
-            });
+            };
 
 
-            Get("/linkagepersoninformationbyname", parameters =>
+            Get["/linkagepersoninformationbyname"] = parameters =>
             {
                 Console.WriteLine("*********************************************************************************************");
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to linkagepersoninformationbyname");
@@ -100,9 +100,9 @@ namespace SelbeNex
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Send response.");
                 Console.WriteLine("---------------------------------------------------------------------------------------------");
                 return Response.AsJson(result, HttpStatusCode.OK);
-            });
+            };
 
-            Get("/linkagehouseinformation", parameters =>
+            Get["/linkagehouseinformation"] = parameters =>
             {
                 Console.WriteLine("*********************************************************************************************");
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to linkagehouseinformation");
@@ -140,10 +140,10 @@ namespace SelbeNex
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Send response.");
                 Console.WriteLine("---------------------------------------------------------------------------------------------");
                 return Response.AsJson(result, HttpStatusCode.OK);
-            });
+            };
 
 
-            Get("/linkagepersoninhouse", parameters =>
+            Get["/linkagepersoninhouse"] = parameters =>
             {
                 Console.WriteLine("*********************************************************************************************");
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to linkagepersoninhouse");
@@ -181,9 +181,9 @@ namespace SelbeNex
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Send response.");
                 Console.WriteLine("---------------------------------------------------------------------------------------------");
                 return Response.AsJson(result, HttpStatusCode.OK);
-            });
+            };
 
-            Get("/linkagedocumentrequestforpid", parameters =>
+            Get["/linkagedocumentrequestforpid"] = parameters =>
             {
                 Console.WriteLine("*********************************************************************************************");
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to linkagedocumentrequestforpid");
@@ -221,9 +221,9 @@ namespace SelbeNex
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Send response.");
                 Console.WriteLine("---------------------------------------------------------------------------------------------");
                 return Response.AsJson(result, HttpStatusCode.OK);
-            });
+            };
 
-            Get("/linkagepersonimage", parameters =>
+            Get["/linkagepersonimage"] = parameters =>
             {
                 Console.WriteLine("*********************************************************************************************");
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to linkagepersonimage");
@@ -263,10 +263,10 @@ namespace SelbeNex
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Send response.");
                 Console.WriteLine("---------------------------------------------------------------------------------------------");
                 return Response.AsJson(result, HttpStatusCode.OK);
-            });
+            };
 
 
-            Get("/linkagepersonimagebypid", parameters =>
+            Get["/linkagepersonimagebypid"] = parameters =>
             {
                 Console.WriteLine("*********************************************************************************************");
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to linkagepersonimagebypid");
@@ -306,15 +306,15 @@ namespace SelbeNex
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Send response.");
                 Console.WriteLine("---------------------------------------------------------------------------------------------");
                 return Response.AsJson(result, HttpStatusCode.OK);
-            });
+            };
 
-            Get("/readcard", parameters =>
+            Get["/readcard"] = parameters =>
             {
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to readcard");
                 clsPersonInformationSmartCard api = new clsPersonInformationSmartCard();
                 List<personalInformation> result = api.getPID();
                 return Response.AsJson(result, HttpStatusCode.OK);
-            });
+            };
         }
     }
 }
