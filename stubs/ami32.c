@@ -383,7 +383,7 @@ short AMI_REQUEST(char *host_name, const char *send_data, int *send_size, char *
         }
         n = 9 + 2 * TOKEN;
         *status = 0;
-    } else if (strstr("0101 0102 0105 0205 0302", code) && *send_size >= 189) {
+    } else if (strlen(code) == 4 && strstr("0101 0102 0105 0205 0302", code) && *send_size >= 189) {
         n = lookup(send_data, reply);
         *status = 0;
     } else if (!strcmp(code, "5000") || !strcmp(code, "6000")) {
