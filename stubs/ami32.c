@@ -200,7 +200,7 @@ static int photo(char *out, int room, const record *person)
 /* Replies of the fixed-layout lookups: 4-byte code, 5-byte return code, 64-byte active field. */
 static int lookup(const char *send, char *reply)
 {
-    char code[5], key[49], reply_code[2], pid[14], cid[17], xxx[TOKEN + 1], first[25], last[25], name[80];
+    char code[5], key[49], reply_code[2], pid[14], cid[17], xxx[TOKEN + 1], first[80], last[80], name[25];
     const record *r = NULL;
     const column *cols = POP;
     int n = 73, i, size;
@@ -211,13 +211,11 @@ static int lookup(const char *send, char *reply)
     memcpy(reply + 9, send + 67, 61);
     if (!issued(keys, key_count, pid, cid, xxx)) { memcpy(reply + 4, "00201", 5); return n; }
     if (!strcmp(code, "0102")) {
-        take(first, send, 17, 24); take(last, send, 41, 24);
-        for (i = 0; i < record_count && !r; i++) {
-            to_utf8(name, first);
-            if (strcmp(records[i].kind, "person") || strcmp(field(&records[i], "firstName"), name)) continue;
-            to_utf8(name, last);
-            if (!strcmp(field(&records[i], "lastName"), name)) r = &records[i];
-        }
+        take(name, send, 17, 24); to_utf8(first, name);
+        take(name, send, 41, 24); to_utf8(last, name);
+        for (i = 0; i < record_count && !r; i++)
+            if (!strcmp(records[i].kind, "person") && !strcmp(field(&records[i], "firstName"), first)
+                && !strcmp(field(&records[i], "lastName"), last)) r = &records[i];
     } else r = find(strcmp(code, "0105") ? "person" : "house", key);
     if (!r) { memcpy(reply + 4, "00101", 5); return n; }
     memcpy(reply + 4, "00000", 5);
