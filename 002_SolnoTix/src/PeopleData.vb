@@ -46,9 +46,9 @@ Public Class PeopleData
     Public gender_code As String
 
     ''' <summary>
-    ''' Returns Nothing if listing, opening or applet selection fails, so callers must check for
-    ''' Nothing before use. The AddressType value picks both the card applet and which fields are
-    ''' filled.
+    ''' Returns Nothing if listing, opening, applet selection or reading fails, so callers must
+    ''' check for Nothing before use. The AddressType value picks both the card applet and which
+    ''' fields are filled.
     ''' </summary>
     Public Function load_data(paraSmartCardReaderName As String, AddressType As String) As SolnoTix.PeopleData
         Dim plresult As Short
@@ -95,6 +95,7 @@ Public Class PeopleData
         End If
 
         If plresult <> 0 Then
+            SCAPI_COM.close_reader()
             SCAPI_STATUS.error_msg("Select_Applet", plresult, iErrArray)
             Return Nothing
         End If
@@ -107,7 +108,11 @@ Public Class PeopleData
         iLen = 5670
         sFileContent = StrDup(iLen, " ")
         plresult = SCAPI_OPE.Read_Data(iReader, iStart, iDataLen, iLen, sFileContent, iErrArray)
-
+        If plresult <> 0 Then
+            SCAPI_COM.close_reader()
+            SCAPI_STATUS.error_msg("Read_Data", plresult, iErrArray)
+            Return Nothing
+        End If
 
         ' This branch fills only the address fields. The ID, names, dates, sex and photo stay
         ' Nothing.

@@ -203,6 +203,8 @@ Public Class SCAPI_STATUS
                 txt = "INSTALL NOT AVAILABLE"
             Case SW_APP_NOT_AVAILABLE
                 txt = "APP NOT AVAILABLE"
+            Case SW_ALGO_NOT_AVAILABLE
+                txt = "ALGO NOT AVAILABLE"
             Case SW_PIN_NOT_AVAILABLE
                 txt = "PIN NOT AVAILABLE"
             Case SW_CARD_NOT_SUPPORTED

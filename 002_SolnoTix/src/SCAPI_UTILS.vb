@@ -48,7 +48,7 @@ Public Module SCAPI_UTILS
 		Index = 1
 		HexNum = Ln / 2
 
-		ReDim ByteOut(HexNum)
+		ReDim ByteOut(HexNum - 1)
 
 		Dim counter As Integer = 0  ' Assuming lower bound of current array is 0
 
@@ -111,7 +111,7 @@ Public Module SCAPI_UTILS
 			Index = Index + 1
 
 			ThisByte = Dec1 * 16 + Dec2
-			BinOut = CByte(ThisByte)
+			BinOut = BinOut & Chr(ThisByte)
 		Next Count
 
 	End Sub
@@ -218,13 +218,12 @@ Public Module SCAPI_UTILS
 		lpin_len = pin_len
 		For i = 1 To lpin_len
 			ascii = Asc(Mid$(pin, i, 1))
-			quotient = ascii / 10
+			quotient = ascii \ 10
 			remainder = ascii Mod 10
 			' Output is appended to pin2 and pin2_len is added to, so both must start empty and 0
 			' for a fresh result.
 			pin2 = pin2 & quotient * 10 & remainder * 10
 			pin2_len = pin2_len + 2
-			i = i + 1
 		Next
 
 	End Sub
@@ -265,7 +264,7 @@ Public Module SCAPI_UTILS
 
 			' Convert Number which returned as Integer after using Asc function
 			' into Hexa Value using Hex Function.
-			HexOut = HexOut & Hex(Number)
+			HexOut = HexOut & Hex(Number).PadLeft(2, "0"c)
 
 		Next Count
 

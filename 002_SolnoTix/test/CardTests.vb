@@ -49,6 +49,27 @@ Public Class CardTests
     End Sub
 
     <Fact>
+    Public Sub ConversionsKeepEveryByteAndPinCharacter()
+        Dim bytes() As Byte = Nothing
+        SCAPI_UTILS.StrToBin("4142", bytes)
+        Assert.Equal(New Byte() {65, 66}, bytes)
+
+        Dim bin As String = ""
+        SCAPI_UTILS.StrToBin2("4142", bin)
+        Assert.Equal("AB", bin)
+
+        Dim hex As String = ""
+        SCAPI_UTILS.StrToHexStr(vbTab & "A", hex)
+        Assert.Equal("0941", hex)
+
+        Dim pin As String = ""
+        Dim pinLength As Integer = 0
+        SCAPI_UTILS.pinx("12", 2, pin, pinLength)
+        Assert.Equal("4090500", pin)
+        Assert.Equal(4, pinLength)
+    End Sub
+
+    <Fact>
     Public Sub GetListOfReaderListsTheReader()
         Dim readers As SmartCardManipulate = New SmartCardManipulate().get_list_of_reader()
 
