@@ -207,6 +207,7 @@ Public Class LinkageCenterInterface
             ' copied from the native buffer, so the final element stays zero.
             Dim RetData(pReturn_Length) As Byte
             System.Runtime.InteropServices.Marshal.Copy(pReturn, RetData, 0, pReturn_Length)
+            System.Runtime.InteropServices.Marshal.FreeHGlobal(pReturn)
 
             ' The reply is parsed before STT is checked, so a reply that cannot be parsed ends in
             ' the Catch even when the gateway call itself failed.
@@ -357,6 +358,7 @@ Public Class LinkageCenterInterface
             writeTextFile("Return Code = " & STT.ToString)
             Dim RetData(pReturn_Length) As Byte
             System.Runtime.InteropServices.Marshal.Copy(pReturn, RetData, 0, pReturn_Length)
+            System.Runtime.InteropServices.Marshal.FreeHGlobal(pReturn)
 
             ' Unlike the personal lookup, the raw reply is not written to the log.
             Dim rc5000 As New AMI.Recive5000(RetData)
@@ -441,6 +443,7 @@ Public Class LinkageCenterInterface
             writeTextFile("Return Code = " & STT.ToString)
             Dim RetData(pReturn_Length) As Byte
             System.Runtime.InteropServices.Marshal.Copy(pReturn, RetData, 0, pReturn_Length)
+            System.Runtime.InteropServices.Marshal.FreeHGlobal(pReturn)
 
             Dim rc5000 As New AMI.Recive5000(RetData)
             If STT <> 0 Then
@@ -513,6 +516,7 @@ Public Class LinkageCenterInterface
             writeTextFile("Return Code = " & STT.ToString)
             Dim RetData(pReturn_Length) As Byte
             System.Runtime.InteropServices.Marshal.Copy(pReturn, RetData, 0, pReturn_Length)
+            System.Runtime.InteropServices.Marshal.FreeHGlobal(pReturn)
 
             Dim rc5000 As New AMI.Recive5000(RetData)
             If STT <> 0 Then
@@ -635,6 +639,7 @@ Public Class LinkageCenterInterface
             writeTextFile("Return Code = " & STT.ToString)
             Dim RetData(pReturn_Length) As Byte
             System.Runtime.InteropServices.Marshal.Copy(pReturn, RetData, 0, pReturn_Length)
+            System.Runtime.InteropServices.Marshal.FreeHGlobal(pReturn)
 
             Dim rc5000 As New AMI.Recive5000(RetData)
 

@@ -63,6 +63,19 @@ Public Class LinkageCenterTests
     End Sub
 
     <Fact>
+    Public Sub RepeatedLookupsReleaseTheReplyBuffer()
+        Dim key = SessionKey()
+        linkage.getPersonalInformation(OfficerPID, OfficerCID, key, TargetPID)
+        Dim before = Process.GetCurrentProcess().VirtualMemorySize64
+
+        For i = 1 To 1000
+            linkage.getPersonalInformation(OfficerPID, OfficerCID, key, TargetPID)
+        Next
+
+        Assert.InRange(Process.GetCurrentProcess().VirtualMemorySize64 - before, Long.MinValue, 32 * 1024 * 1024)
+    End Sub
+
+    <Fact>
     Public Sub AKeyNotIssuedIsRefused()
         Dim house = linkage.getHouseInformation(OfficerPID, OfficerCID, New String("K"c, 32), TargetPID)
 
