@@ -18,11 +18,12 @@ namespace SelbeNex
             using (var host = new Nancy.Hosting.Self.NancyHost(new Uri("http://"+"127.0.0.1" +":" + port.Trim())))
             {
                 host.Start();  // start hosting
+                string startDateTime = System.DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss");
 
                 Console.WriteLine("====================================================================");
                 Console.WriteLine("Linkage Center Web Service Interface. Version 1.3.1 @ 22/03/2021");
                 Console.WriteLine("====================================================================");
-                Console.WriteLine("Start Date Time : " + System.DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss"));
+                Console.WriteLine("Start Date Time : " + startDateTime);
                 Console.WriteLine("Listening Port : " + port.Trim());
                 Console.WriteLine("Remark :");
                 Console.WriteLine(" Please do not close this application when you want to interface with Linkage Center !!!");
@@ -35,16 +36,16 @@ namespace SelbeNex
                 // other input, including "q", resets the answer and redraws the banner.
                 while (vAnsExit == "")
                 {
-                    // ReadLine returns null at end of input. Null is not "Q", so it is reset to ""
-                    // and the loop keeps running.
+                    // ReadLine returns null at end of input, where no "Q" can follow: the service
+                    // then goes on hosting without reading again.
                     vAnsExit = Console.ReadLine();
                     if (vAnsExit == "Q") { host.Stop(); break; }
+                    if (vAnsExit == null) System.Threading.Thread.Sleep(System.Threading.Timeout.Infinite);
                     vAnsExit = "";
                     Console.WriteLine("====================================================================");
                     Console.WriteLine("Linkage Center Web Service Interface. Version 1.3.1 @ 22/03/2021");
                     Console.WriteLine("====================================================================");
-                    // This shows the current time at redraw, not the time hosting started.
-                    Console.WriteLine("Start Date Time : " + System.DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss"));
+                    Console.WriteLine("Start Date Time : " + startDateTime);
                     Console.WriteLine("Listening Port : " + port.Trim());
                     Console.WriteLine("Remark :");
                     Console.WriteLine(" Please do not close this application when you want to interface with Linkage Center !!!");

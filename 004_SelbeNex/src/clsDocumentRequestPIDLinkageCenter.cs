@@ -149,7 +149,7 @@ namespace SelbeNex
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Get Random String : Office PID = " + strPID);
                     // The office ID accompanies only the random request. The later calls identify
                     // the officer by PID/CID alone.
-                    strURI += _userName + "/" + _password + "/" + strPID + "/" + strCID + "/" + _OFFICEID;
+                    strURI += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + strPID + "/" + strCID + "/" + _OFFICEID;
                     // This process-wide static callback admits only certificates with no policy
                     // errors. Reassigning it here also affects any concurrent request in the
                     // process.
@@ -218,7 +218,7 @@ namespace SelbeNex
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to get Authentication");
 
                     //Get Data From Web Service
-                    strURI += _userName + "/" + _password + "/" + strPID + "/" + strCID + "/" + strRandomString_Bin + "/" + strPIN_RetCode + "/" + strPIN_CData_Length;
+                    strURI += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + strPID + "/" + strCID + "/" + strRandomString_Bin + "/" + strPIN_RetCode + "/" + strPIN_CData_Length;
                     ServicePointManager.ServerCertificateValidationCallback = (p1, p2, p3, p4) => p4 == System.Net.Security.SslPolicyErrors.None;
                     request = WebRequest.Create(strURI) as HttpWebRequest;
                     response = request.GetResponse() as HttpWebResponse;
@@ -275,7 +275,7 @@ namespace SelbeNex
                     // The log version masks the password and session key. The request URI in the
                     // next line contains them in clear.
                     string strLogURI = strURI + _userName + "/****/" + strPID.Trim() + "/" + strCID.Trim() + "/****/" + _targetPID.Trim();
-                    strURI += _userName + "/" + _password.Trim() + "/" + strPID.Trim() + "/" + strCID.Trim() + "/" + strTKey.Trim() + "/" + _targetPID.Trim();
+                    strURI += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password.Trim()) + "/" + strPID.Trim() + "/" + strCID.Trim() + "/" + strTKey.Trim() + "/" + _targetPID.Trim();
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request URL : " + strLogURI);
                 }
                 else
@@ -351,8 +351,8 @@ namespace SelbeNex
                 // Key and officer IDs are returned on failure too. After an early failure they may
                 // be empty or hold only the card's PID/CID.
                 objResult.TKEY = strTKey.Trim();
-                objResult.OfficerPID = strPID.Trim();
-                objResult.OfficerCID = strCID.Trim();
+                objResult.OfficerPID = strPID?.Trim();
+                objResult.OfficerCID = strCID?.Trim();
             }
             finally
             {

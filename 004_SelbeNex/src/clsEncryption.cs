@@ -47,7 +47,7 @@ namespace SelbeNex
 
             CryptoStream cs = new CryptoStream(memStream, encryptor, CryptoStreamMode.Write);
 
-            byte[] bytarrInput = Encoding.ASCII.GetBytes(data);
+            byte[] bytarrInput = Encoding.UTF8.GetBytes(data);
 
 
             cs.Write(bytarrInput, 0, bytarrInput.Length);
@@ -96,7 +96,7 @@ namespace SelbeNex
             cs.FlushFinalBlock();
             cs.Close();
 
-            return Encoding.ASCII.GetString(memStream.ToArray());
+            return Encoding.UTF8.GetString(memStream.ToArray());
 
         }
 

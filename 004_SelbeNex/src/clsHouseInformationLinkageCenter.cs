@@ -117,7 +117,7 @@ namespace SelbeNex
 
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Get Random String : Office PID = " + _officerPID);
 
-                    _targetURL = _targetURL + _userName + "/" + _password + "/" + _officerPID + "/" + _officerCID + "/" + _OFFICEID;
+                    _targetURL = _targetURL + Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + _officerPID + "/" + _officerCID + "/" + _OFFICEID;
 
                     System.Net.ServicePointManager.ServerCertificateValidationCallback = delegate(System.Object obj, System.Security.Cryptography.X509Certificates.X509Certificate certificate, System.Security.Cryptography.X509Certificates.X509Chain chain, System.Net.Security.SslPolicyErrors errors)
                     {
@@ -182,7 +182,7 @@ namespace SelbeNex
 
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to get Authentication");
 
-                    _targetURL = _targetURL + _userName + "/" + _password + "/" + _officerPID + "/" + _officerCID + "/" +
+                    _targetURL = _targetURL + Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + _officerPID + "/" + _officerCID + "/" +
                         _randombin + "/" + _encryptExchangebin + "/" + _encryptExchangebinLength;
 
                     System.Net.ServicePointManager.ServerCertificateValidationCallback = delegate(System.Object obj, System.Security.Cryptography.X509Certificates.X509Certificate certificate, System.Security.Cryptography.X509Certificates.X509Chain chain, System.Net.Security.SslPolicyErrors errors)
@@ -237,7 +237,7 @@ namespace SelbeNex
 
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to get House information");
 
-                    _targetURL = _targetURL + _userName + "/" + _password.Trim() + "/" + Uri.EscapeDataString(_officerPID.Trim()) + "/" + Uri.EscapeDataString(_officerCID.Trim()) + "/" +
+                    _targetURL = _targetURL + Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password.Trim()) + "/" + Uri.EscapeDataString(_officerPID.Trim()) + "/" + Uri.EscapeDataString(_officerCID.Trim()) + "/" +
                         Uri.EscapeDataString(_authorizeString.Trim()) + "/" + Uri.EscapeDataString(_targetPID.Trim());
                 }
                 else
@@ -332,8 +332,8 @@ namespace SelbeNex
                 _returnValue.code = "1";
                 _returnValue.message = ex.Message;
                 _returnValue.TKEY = _authorizeString.Trim();
-                _returnValue.OfficerPID = _officerPID.Trim();
-                _returnValue.OfficerCID = _officerCID.Trim();
+                _returnValue.OfficerPID = _officerPID?.Trim();
+                _returnValue.OfficerCID = _officerCID?.Trim();
             }
             finally
             {

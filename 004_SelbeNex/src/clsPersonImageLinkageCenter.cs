@@ -155,9 +155,9 @@ namespace SelbeNex
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => " +
                         "Get Random String : Office PID = " + officerPID);
                     // The values form URL path segments in a fixed order: user, password, officer
-                    // PID, officer CID, office ID. They are not escaped, so a value containing '/'
-                    // would shift every later segment.
-                    s = s + _userName + "/" + _password + "/" + officerPID + "/" + officerCID + "/" + _OFFICEID;
+                    // PID, officer CID, office ID. Only the user and password are escaped, so an
+                    // ID containing '/' would shift every later segment.
+                    s = s + Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + officerPID + "/" + officerCID + "/" + _OFFICEID;
 
                     // This callback is process-wide and affects every HttpWebRequest in the
                     // AppDomain. It accepts a server certificate only when there are no SSL policy
@@ -240,7 +240,7 @@ namespace SelbeNex
 
                     // The authorization request must carry the same RandomBin that was signed. A
                     // fresh challenge would not match the buffer from the card.
-                    s = s + _userName + "/" + _password + "/" 
+                    s = s + Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" 
                         + officerPID + "/" + officerCID + "/"
                         + officerRandomBin + "/"
                         + userPinBUF64 + "/" + userPinBUFLength;
@@ -299,10 +299,8 @@ namespace SelbeNex
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => " + stepInfo);
 
                 //------== Call get personal image service ==------
-                if (_targetPID.Trim().Length > 0)
+                if (!String.IsNullOrWhiteSpace(_targetIDRequestDocumentNumber))
                 {
-                    // This branch is taken only when the target PID is non-empty, but the last
-                    // path segment is the request document number.
                     s = cMSOServiceURL
                         + "/ICTCMSODOPInterChange.RequestPersonalImage.svc/ICTCMSORequestPersonalImageService/data/";
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => " +
@@ -313,8 +311,8 @@ namespace SelbeNex
                     string serviceURL = s;
                     // The token from either path becomes the fifth segment. The request document
                     // number is the last segment, after being trimmed.
-                    s = s + _userName + "/"
-                        + _password.Trim() + "/" 
+                    s = s + Uri.EscapeDataString(_userName) + "/"
+                        + Uri.EscapeDataString(_password.Trim()) + "/" 
                         + officerPID.Trim() + "/" + officerCID.Trim() + "/"
                         + returnAuthenticationString.Trim() + "/"
                         + _targetIDRequestDocumentNumber.Trim();
@@ -395,8 +393,8 @@ namespace SelbeNex
                 // A token obtained before a later step failed is still returned. The caller can
                 // send it back as TKEY and skip the card and PIN steps on a retry.
                 returnResult.TKEY = returnAuthenticationString.Trim();
-                returnResult.OfficerPID = officerPID.Trim();
-                returnResult.OfficerCID = officerCID.Trim();
+                returnResult.OfficerPID = officerPID?.Trim();
+                returnResult.OfficerCID = officerCID?.Trim();
 
             }
             finally
@@ -543,8 +541,8 @@ namespace SelbeNex
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => " +
                         "Get Random String : Office PID = " + officerPID);
                     // The segments are user, password, officer PID, officer CID and office ID, in
-                    // that order and unescaped.
-                    s = s + _userName + "/" + _password + "/" + officerPID + "/" + officerCID + "/" + _OFFICEID;
+                    // that order; only the user and password are escaped.
+                    s = s + Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + officerPID + "/" + officerCID + "/" + _OFFICEID;
 
                     // The callback is process-wide and accepts only certificates with no policy
                     // errors. It is reassigned before every request.
@@ -616,7 +614,7 @@ namespace SelbeNex
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => " +
                         "Request to get Authentication");
 
-                    s = s + _userName + "/" + _password + "/"
+                    s = s + Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/"
                         + officerPID + "/" + officerCID + "/"
                         + officerRandomBin + "/"
                         + userPinBUF64 + "/" + userPinBUFLength;
@@ -687,8 +685,8 @@ namespace SelbeNex
 
                     string serviceURL = s;
                     // The target PID is the last path segment, after the token. Both are trimmed.
-                    s = s + _userName + "/"
-                        + _password.Trim() + "/"
+                    s = s + Uri.EscapeDataString(_userName) + "/"
+                        + Uri.EscapeDataString(_password.Trim()) + "/"
                         + officerPID.Trim() + "/" + officerCID.Trim() + "/"
                         + returnAuthenticationString.Trim() + "/"
                         + _targetPID.Trim();
@@ -762,8 +760,8 @@ namespace SelbeNex
                 // The token and officer IDs are returned even on failure, so they can be reused as
                 // TKEY, OFFICEPID and OFFICECID.
                 returnResult.TKEY = returnAuthenticationString.Trim();
-                returnResult.OfficerPID = officerPID.Trim();
-                returnResult.OfficerCID = officerCID.Trim();
+                returnResult.OfficerPID = officerPID?.Trim();
+                returnResult.OfficerCID = officerCID?.Trim();
 
             }
             finally

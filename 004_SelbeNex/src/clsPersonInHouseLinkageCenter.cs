@@ -151,7 +151,7 @@ namespace SelbeNex
                     // The random request is bound to this officer's PID/CID and the office ID. The
                     // authentication call below sends the same PID/CID, so they must not change
                     // between the two calls.
-                    strURI += _userName + "/" + _password + "/" + strPID + "/" + strCID + "/" + _OFFICEID;
+                    strURI += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + strPID + "/" + strCID + "/" + _OFFICEID;
                     // This callback is a static, process-wide setting that accepts a certificate
                     // only when there are no SSL policy errors. It is reassigned before each
                     // request, so the last assignment governs every HTTPS call in the process.
@@ -221,7 +221,7 @@ namespace SelbeNex
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to get Authentication");
 
                     //Get Data From Web Service
-                    strURI += _userName + "/" + _password + "/" + strPID + "/" + strCID + "/" + strRandomString_Bin + "/" + strPIN_RetCode + "/" + strPIN_CData_Length;
+                    strURI += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + strPID + "/" + strCID + "/" + strRandomString_Bin + "/" + strPIN_RetCode + "/" + strPIN_CData_Length;
                     ServicePointManager.ServerCertificateValidationCallback = (p1, p2, p3, p4) => p4 == System.Net.Security.SslPolicyErrors.None;
                     request = WebRequest.Create(strURI) as HttpWebRequest;
                     response = request.GetResponse() as HttpWebResponse;
@@ -279,7 +279,7 @@ namespace SelbeNex
                     // The log copy masks the password and session key with "****". The real URI in
                     // the next line carries both.
                     string strLogURI = strURI + _userName + "/****/" + strPID.Trim() + "/" + strCID.Trim() + "/****/" + _targetPID.Trim();
-                    strURI += _userName + "/" + _password.Trim() + "/" + strPID.Trim() + "/" + strCID.Trim() + "/" + strTKey.Trim() + "/" + _targetPID.Trim();
+                    strURI += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password.Trim()) + "/" + strPID.Trim() + "/" + strCID.Trim() + "/" + strTKey.Trim() + "/" + _targetPID.Trim();
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request URL : " + strLogURI);
                 }
                 else
@@ -347,8 +347,8 @@ namespace SelbeNex
                 // echoes the client's values; if the handshake failed early, they are empty or
                 // partial.
                 objResult.TKEY = strTKey.Trim();
-                objResult.OfficerPID = strPID.Trim();
-                objResult.OfficerCID = strCID.Trim();
+                objResult.OfficerPID = strPID?.Trim();
+                objResult.OfficerCID = strCID?.Trim();
             }
             finally
             {

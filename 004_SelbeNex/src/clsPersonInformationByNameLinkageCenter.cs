@@ -116,7 +116,7 @@ namespace SelbeNex
                     }
 
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Get Random String : Office PID = " + tmpOfficePID);
-                    tmpRandomXML += _userName + "/" + _password + "/" + tmpOfficePID + "/" + tmpOfficeCID + "/" + _OFFICEID;
+                    tmpRandomXML += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + tmpOfficePID + "/" + tmpOfficeCID + "/" + _OFFICEID;
 
                     request = (HttpWebRequest)WebRequest.Create(tmpRandomXML);
 
@@ -173,7 +173,7 @@ namespace SelbeNex
                     tmpRequestAuthorize_ENCRYPT = tmpBaseURI + @"/ICTCMSODOPInterChange.RequestAuthen.svc/ICTCMSORequestAuthenticationService/data/";
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => " + logStepInfo);
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to get Authentication");
-                    tmpRequestAuthorize_ENCRYPT += _userName + "/" + _password + "/" + tmpOfficePID + "/" + tmpOfficeCID + "/" + tmpBase64BinaryString + "" + "/" + tmpEncryptedData_hexstring_len + "/" + tmpEncryptedData_hexstring_LENGTH;
+                    tmpRequestAuthorize_ENCRYPT += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + tmpOfficePID + "/" + tmpOfficeCID + "/" + tmpBase64BinaryString + "" + "/" + tmpEncryptedData_hexstring_len + "/" + tmpEncryptedData_hexstring_LENGTH;
 
                     request = (HttpWebRequest)WebRequest.Create(tmpRequestAuthorize_ENCRYPT);
 
@@ -221,7 +221,7 @@ namespace SelbeNex
                 {
                     tmpRequestAuthorize_ENCRYPT = tmpBaseURI + @"/ICTCMSODOPInterChange.RequestPersonalInformationByName.svc/ICTCMSORequestPersonalInformationByNameService/data/";
 
-                    tmpRequestAuthorize_ENCRYPT += _userName + "/" + _password + "/" + Uri.EscapeDataString(tmpOfficePID.Trim()) + "/" + Uri.EscapeDataString(tmpOfficeCID.Trim()) + "/"
+                    tmpRequestAuthorize_ENCRYPT += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + Uri.EscapeDataString(tmpOfficePID.Trim()) + "/" + Uri.EscapeDataString(tmpOfficeCID.Trim()) + "/"
                     + Uri.EscapeDataString(tmpRequestAuthorize_RANDOM.Trim()) + "/" + Uri.EscapeDataString(_targetFirstName.Trim())
                     + "/" + Uri.EscapeDataString(_targetLastName.Trim()) + "/" + Uri.EscapeDataString(_RecordNumber.Trim());
 
@@ -345,8 +345,8 @@ namespace SelbeNex
                 returnResult.code = "1";
                 returnResult.message = ex.Message;
                 returnResult.TKEY = tmpRequestAuthorize_RANDOM.Trim();
-                returnResult.OfficerPID = tmpOfficePID.Trim();
-                returnResult.OfficerCID = tmpOfficeCID.Trim();
+                returnResult.OfficerPID = tmpOfficePID?.Trim();
+                returnResult.OfficerCID = tmpOfficeCID?.Trim();
             }
             finally
             {

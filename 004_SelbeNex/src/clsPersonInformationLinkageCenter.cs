@@ -86,7 +86,7 @@ namespace SelbeNex
                         throw (new System.Exception("Cannot get PID from officer's card."));
                     }
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Get Random String : Office PID = " + apiRequestPID);
-                    apiRequestPath += "" + _userName + "/" + _password + "/" + apiRequestPID + "/" + apiRequestCID + "/" + _OFFICEID + "";
+                    apiRequestPath += "" + Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + apiRequestPID + "/" + apiRequestCID + "/" + _OFFICEID + "";
                     HttpWebRequest wrGETURL = WebRequest.Create(apiRequestPath) as HttpWebRequest;
                     using (HttpWebResponse respGETURL = wrGETURL.GetResponse() as HttpWebResponse)
                     {
@@ -135,7 +135,7 @@ namespace SelbeNex
                     apiRequestPath = apiRequestHeader + "/IXROVIKDOPInterChange.RequestAuthen.svc/IXROVIKRequestAuthenticationService/data/";
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => " + actInfo);
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to get Authentication");
-                    string apiRequestAuthenParam = "" + _userName + "/" + _password + "/" + apiRequestPID + "/" + apiRequestCID + "/" + apiRequestRandomBin + "/" + apiRequestPIN ;
+                    string apiRequestAuthenParam = "" + Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + apiRequestPID + "/" + apiRequestCID + "/" + apiRequestRandomBin + "/" + apiRequestPIN ;
                     apiRequestAuthenParam = apiRequestAuthenParam + "/" + apiRequestPIN_ENCLength ;
                     apiRequestPath = apiRequestPath + apiRequestAuthenParam;
                     HttpWebRequest wrGETURL_REQAUTH = WebRequest.Create(apiRequestPath) as HttpWebRequest;
@@ -177,8 +177,8 @@ namespace SelbeNex
                     apiRequestPath = apiRequestHeader + "/IXROVIKDOPInterChange.RequestPersonalInformation.svc/IXROVIKRequestPersonalInformationService/data/";
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to get Person information");
                     apiRequestPath = "" + apiRequestPath + "" +
-                                _userName + "/" +
-                                _password.Trim() + "/" +
+                                Uri.EscapeDataString(_userName) + "/" +
+                                Uri.EscapeDataString(_password.Trim()) + "/" +
                                 apiRequestPID.Trim() + "/" +
                                 apiRequestCID.Trim() + "/" +
                                 apiRequestAuthenticationString.Trim() + "/" +

@@ -44,6 +44,7 @@ namespace SelbeNex.Tests
             string encrypted = clsEncryption.Encrypt("officer 1101700230701");
             Assert.NotEqual("officer 1101700230701", encrypted);
             Assert.Equal("officer 1101700230701", clsEncryption.Decrypt(encrypted));
+            Assert.Equal("สมชาย ใจดี", clsEncryption.Decrypt(clsEncryption.Encrypt("สมชาย ใจดี")));
         }
 
         [Fact]
@@ -137,6 +138,9 @@ namespace SelbeNex.Tests
                 Assert.Equal(OfficerPID, (string)image["pID"]);
                 Assert.Equal(Convert.ToBase64String(photo), (string)image["image"]);
             }
+            Assert.Equal(OfficerPID, (string)selbeNex.GetJson("/linkagepersonimage?IDRequestDocumentNumber=100420230000456&tkey=")["pID"]);
+            JObject noDocument = selbeNex.GetJson("/linkagepersonimage?data=" + OfficerPID + "&tkey=");
+            Assert.Equal("No targer ID request document number !!!", (string)noDocument["message"]);
         }
 
         [Fact]
@@ -161,6 +165,25 @@ namespace SelbeNex.Tests
             JObject house = selbeNex.GetJson("/linkagehouseinformation?data=" + TargetPID + "&tkey=NOTISSUED&officerpid=" + OfficerPID + "&officercid=" + OfficerCID);
             Assert.Equal("1", (string)house["code"]);
             Assert.Equal("2; AUTHENTICATION KEY NOT ISSUED", (string)house["message"]);
+        }
+
+        [Fact]
+        public void APasswordWithURLCharactersStaysOneSegment()
+        {
+            var house = new clsHouseInformationLinkageCenter { UserName = "user", Password = "pa/ss?#%", targetPID = TargetPID, TKEY = "" };
+            Assert.Equal("0", house.linkageGetHouseInformation().code);
+        }
+
+        [Fact]
+        public void ATkeyWithoutTheOfficerIDsFailsInTheLookup()
+        {
+            foreach (string route in new[] { "/linkagehouseinformation", "/linkagepersoninhouse", "/linkagedocumentrequestforpid",
+                "/linkagepersonimagebypid?TargetPID=" + TargetPID, "/linkagepersonimage?IDRequestDocumentNumber=100420230000456",
+                "/linkagepersoninformationbyname?firstname=A&lastname=B" })
+            {
+                JObject result = selbeNex.GetJson(route + (route.Contains("?") ? "&" : "?") + "data=" + TargetPID + "&tkey=KEY");
+                Assert.Equal("1", (string)result["code"]);
+            }
         }
 
         [Fact]
