@@ -49,7 +49,7 @@ namespace SelbeNex
                 catch (Exception ex)
                 {
                     result.code = "P001";
-                    result.message = ex.Message.ToString().Trim();
+                    result.message = ex.Message.Trim();
                 }
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Send response.");
                 Console.WriteLine("---------------------------------------------------------------------------------------------");
@@ -95,7 +95,7 @@ namespace SelbeNex
                 catch (Exception ex)
                 {
                     result.code = "P002";
-                    result.message = ex.Message.ToString().Trim();
+                    result.message = ex.Message.Trim();
                 }
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Send response.");
                 Console.WriteLine("---------------------------------------------------------------------------------------------");
@@ -135,7 +135,7 @@ namespace SelbeNex
                 catch (Exception ex)
                 {
                     result.code = "H001";
-                    result.message = ex.Message.ToString().Trim();
+                    result.message = ex.Message.Trim();
                 }
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Send response.");
                 Console.WriteLine("---------------------------------------------------------------------------------------------");
@@ -176,7 +176,7 @@ namespace SelbeNex
                 catch (Exception ex)
                 {
                     result.code = "H001";
-                    result.message = ex.Message.ToString().Trim();
+                    result.message = ex.Message.Trim();
                 }
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Send response.");
                 Console.WriteLine("---------------------------------------------------------------------------------------------");
@@ -216,7 +216,7 @@ namespace SelbeNex
                 catch (Exception ex)
                 {
                     result.code = "H001";
-                    result.message = ex.Message.ToString().Trim();
+                    result.message = ex.Message.Trim();
                 }
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Send response.");
                 Console.WriteLine("---------------------------------------------------------------------------------------------");
@@ -258,7 +258,7 @@ namespace SelbeNex
                 catch (Exception ex)
                 {
                     result.code = "I001";
-                    result.message = ex.Message.ToString().Trim();
+                    result.message = ex.Message.Trim();
                 }
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Send response.");
                 Console.WriteLine("---------------------------------------------------------------------------------------------");
@@ -301,7 +301,7 @@ namespace SelbeNex
                 catch (Exception ex)
                 {
                     result.code = "I002";
-                    result.message = ex.Message.ToString().Trim();
+                    result.message = ex.Message.Trim();
                 }
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Send response.");
                 Console.WriteLine("---------------------------------------------------------------------------------------------");

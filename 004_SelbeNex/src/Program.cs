@@ -15,7 +15,7 @@ namespace SelbeNex
 
             string vAnsExit = "";
 
-            using (var host = new Nancy.Hosting.Self.NancyHost(new Uri("http://"+"127.0.0.1" +":" + port.Trim())))
+            using (var host = new Nancy.Hosting.Self.NancyHost(new Uri("http://127.0.0.1:" + port.Trim())))
             {
                 host.Start();  // start hosting
                 string startDateTime = System.DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss");

@@ -136,7 +136,7 @@ namespace SelbeNex
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Target PID : " + _targetPID);
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => LMS Office ID : " + _OFFICEID);
                     OfficerInfoForOnLineValidationWithDOPA objOfficer = new OfficerInfoForOnLineValidationWithDOPA();
-                    OfficerInfoForOnLineValidationWithDOPA objResultX = new OfficerInfoForOnLineValidationWithDOPA();
+                    OfficerInfoForOnLineValidationWithDOPA objResultX;
                     // Officer identity is read from the inserted card. A blank PID or CID stops
                     // the process before any request is made.
                     objResultX = objOfficer.getOfficerInfor();
@@ -171,10 +171,10 @@ namespace SelbeNex
 
                         strReturnCode = jsonResponse.code.Trim();
                         strResponseMsg = jsonResponse.message.Trim();
-                        strRandomString = jsonResponse.Random.ToString().Trim();
-                        strRandomString_Length = jsonResponse.RandomLength.ToString().Trim();
-                        strRandomString_Bin = jsonResponse.RandomBin.ToString().Trim();
-                        strRandomString_Bin_Length = jsonResponse.RandomBinLength.ToString().Trim();
+                        strRandomString = jsonResponse.Random.Trim();
+                        strRandomString_Length = jsonResponse.RandomLength.Trim();
+                        strRandomString_Bin = jsonResponse.RandomBin.Trim();
+                        strRandomString_Bin_Length = jsonResponse.RandomBinLength.Trim();
                     }
                     finally
                     {
@@ -203,7 +203,7 @@ namespace SelbeNex
                     {
                         // Sends the character count of the card output. For example, 256
                         // characters give "256".
-                        strPIN_CData_Length = strPIN_RetCode.Length.ToString().Trim();
+                        strPIN_CData_Length = strPIN_RetCode.Length.ToString();
                     }
                     else
                     {
@@ -237,11 +237,11 @@ namespace SelbeNex
                         strResponseMsg = jsonResponse.message.Trim();
                         // This authentication string is the session key used for the document call
                         // and handed back to the client.
-                        strTKey = jsonResponse.AuthenticationString.ToString().Trim();
-                        strTKey_Length = jsonResponse.AuthenticationStringLength.ToString().Trim();
-                        strTK_RBUF = jsonResponse.AuthenRBUF.ToString().Trim();
-                        strTK_RBUF_Length = jsonResponse.AuthenRBUFLength.ToString().Trim();
-                        strTK_RT_B = jsonResponse.AuthenRetB.ToString().Trim();
+                        strTKey = jsonResponse.AuthenticationString.Trim();
+                        strTKey_Length = jsonResponse.AuthenticationStringLength.Trim();
+                        strTK_RBUF = jsonResponse.AuthenRBUF.Trim();
+                        strTK_RBUF_Length = jsonResponse.AuthenRBUFLength.Trim();
+                        strTK_RT_B = jsonResponse.AuthenRetB.Trim();
                     }
                     finally
                     {

@@ -104,7 +104,7 @@ namespace SelbeNex
 
                     DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA _SCard = new DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA();
 
-                    DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA officerCard = new DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA();
+                    DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA officerCard;
                     officerCard = _SCard.getOfficerInfor();
 
                     _officerPID = officerCard.pid;
@@ -138,10 +138,10 @@ namespace SelbeNex
 
                         _exception_code = output.code.Trim();
                         _exception_message = output.message.Trim();
-                        _randomData = output.Random.ToString().Trim();
-                        _randomDataLength = output.RandomLength.ToString().Trim();
-                        _randombin = output.RandomBin.ToString().Trim();
-                        _randombinlength = output.RandomBinLength.ToString().Trim();
+                        _randomData = output.Random.Trim();
+                        _randomDataLength = output.RandomLength.Trim();
+                        _randombin = output.RandomBin.Trim();
+                        _randombinlength = output.RandomBinLength.Trim();
                     }
 
                     if (!_exception_code.Equals("0"))
@@ -165,7 +165,7 @@ namespace SelbeNex
 
                     if (_retVerifyPIN == 0)
                     {
-                        _encryptExchangebinLength = _encryptExchangebin.Length.ToString().Trim();
+                        _encryptExchangebinLength = _encryptExchangebin.Length.ToString();
                     }
                     else
                     {
@@ -204,11 +204,11 @@ namespace SelbeNex
 
                         _exception_code = output.code.Trim();
                         _exception_message = output.message.Trim();
-                        _authorizeString = output.AuthenticationString.ToString().Trim();
-                        _authorizeStringLength = output.AuthenticationStringLength.ToString().Trim();
-                        _authenRBUF = output.AuthenRBUF.ToString().Trim();
-                        _authenRBUFLength = output.AuthenRBUFLength.ToString().Trim();
-                        _authenRetB = output.AuthenRetB.ToString().Trim();
+                        _authorizeString = output.AuthenticationString.Trim();
+                        _authorizeStringLength = output.AuthenticationStringLength.Trim();
+                        _authenRBUF = output.AuthenRBUF.Trim();
+                        _authenRBUFLength = output.AuthenRBUFLength.Trim();
+                        _authenRetB = output.AuthenRetB.Trim();
                     }
 
                     if (!_exception_code.Equals("0"))
@@ -278,40 +278,40 @@ namespace SelbeNex
                         _returnValue.code = "0";
                         _returnValue.message = "";
 
-                        _returnValue.HouseID = _returnData.HouseID.ToString().Trim();
-                        _returnValue.DepartmentName = _returnData.DepartmentName.ToString().Trim();
-                        _returnValue.DepartmentNameCode = _returnData.DepartmentNameCode.ToString().Trim();
-                        _returnValue.HouseNumber = _returnData.HouseNumber.ToString().Trim();
-                        _returnValue.Moo = _returnData.Moo.ToString().Trim();
-                        _returnValue.Alley = _returnData.Alley.ToString().Trim();
-                        _returnValue.AlleyCode = _returnData.AlleyCode.ToString().Trim();
-                        _returnValue.Soi = _returnData.Soi.ToString().Trim();
-                        _returnValue.SoiCode = _returnData.SoiCode.ToString().Trim();
-                        _returnValue.Road = _returnData.Road.ToString().Trim();
-                        _returnValue.RoadCode = _returnData.RoadCode.ToString().Trim();
-                        _returnValue.Subdistrict = _returnData.Subdistrict.ToString().Trim();
-                        _returnValue.SubdistrictCode = _returnData.SubdistrictCode.ToString().Trim();
-                        _returnValue.District = _returnData.District.ToString().Trim();
-                        _returnValue.DistrictCode = _returnData.DistrictCode.ToString().Trim();
-                        _returnValue.Province = _returnData.Province.ToString().Trim();
-                        _returnValue.ProvinceCode = _returnData.ProvinceCode.ToString().Trim();
-                        _returnValue.HouseType = _returnData.HouseType.ToString().Trim();
-                        _returnValue.HouseTypeCode = _returnData.HouseTypeCode.ToString().Trim();
-                        _returnValue.BuildingApproveDate = _returnData.BuildingApproveDate.ToString().Trim();
-                        _returnValue.ExpireDate = _returnData.ExpireDate.ToString().Trim();
-                        _returnValue.HousingName = _returnData.HousingName.ToString().Trim();
-                        _returnValue.BuildingName = _returnData.BuildingName.ToString().Trim();
-                        _returnValue.BuildingLocation = _returnData.BuildingLocation.ToString().Trim();
-                        _returnValue.ZipCode = _returnData.ZipCode.ToString().Trim();
-                        _returnValue.HouseManner = _returnData.HouseManner.ToString().Trim();
-                        _returnValue.HouseSize = _returnData.HouseSize.ToString().Trim();
-                        _returnValue.LivingSize = _returnData.LivingSize.ToString().Trim();
-                        _returnValue.LandHoldingDocument = _returnData.LandHoldingDocument.ToString().Trim();
-                        _returnValue.LandHoldingNumber = _returnData.LandHoldingNumber.ToString().Trim();
-                        _returnValue.LandHoldingSize = _returnData.LandHoldingSize.ToString().Trim();
-                        _returnValue.TelephoneNumber = _returnData.TelephoneNumber.ToString().Trim();
-                        _returnValue.DocumentNumberOfApproval = _returnData.DocumentNumberOfApproval.ToString().Trim();
-                        _returnValue.CommunityName = _returnData.CommunityName.ToString().Trim();
+                        _returnValue.HouseID = _returnData.HouseID.Trim();
+                        _returnValue.DepartmentName = _returnData.DepartmentName.Trim();
+                        _returnValue.DepartmentNameCode = _returnData.DepartmentNameCode.Trim();
+                        _returnValue.HouseNumber = _returnData.HouseNumber.Trim();
+                        _returnValue.Moo = _returnData.Moo.Trim();
+                        _returnValue.Alley = _returnData.Alley.Trim();
+                        _returnValue.AlleyCode = _returnData.AlleyCode.Trim();
+                        _returnValue.Soi = _returnData.Soi.Trim();
+                        _returnValue.SoiCode = _returnData.SoiCode.Trim();
+                        _returnValue.Road = _returnData.Road.Trim();
+                        _returnValue.RoadCode = _returnData.RoadCode.Trim();
+                        _returnValue.Subdistrict = _returnData.Subdistrict.Trim();
+                        _returnValue.SubdistrictCode = _returnData.SubdistrictCode.Trim();
+                        _returnValue.District = _returnData.District.Trim();
+                        _returnValue.DistrictCode = _returnData.DistrictCode.Trim();
+                        _returnValue.Province = _returnData.Province.Trim();
+                        _returnValue.ProvinceCode = _returnData.ProvinceCode.Trim();
+                        _returnValue.HouseType = _returnData.HouseType.Trim();
+                        _returnValue.HouseTypeCode = _returnData.HouseTypeCode.Trim();
+                        _returnValue.BuildingApproveDate = _returnData.BuildingApproveDate.Trim();
+                        _returnValue.ExpireDate = _returnData.ExpireDate.Trim();
+                        _returnValue.HousingName = _returnData.HousingName.Trim();
+                        _returnValue.BuildingName = _returnData.BuildingName.Trim();
+                        _returnValue.BuildingLocation = _returnData.BuildingLocation.Trim();
+                        _returnValue.ZipCode = _returnData.ZipCode.Trim();
+                        _returnValue.HouseManner = _returnData.HouseManner.Trim();
+                        _returnValue.HouseSize = _returnData.HouseSize.Trim();
+                        _returnValue.LivingSize = _returnData.LivingSize.Trim();
+                        _returnValue.LandHoldingDocument = _returnData.LandHoldingDocument.Trim();
+                        _returnValue.LandHoldingNumber = _returnData.LandHoldingNumber.Trim();
+                        _returnValue.LandHoldingSize = _returnData.LandHoldingSize.Trim();
+                        _returnValue.TelephoneNumber = _returnData.TelephoneNumber.Trim();
+                        _returnValue.DocumentNumberOfApproval = _returnData.DocumentNumberOfApproval.Trim();
+                        _returnValue.CommunityName = _returnData.CommunityName.Trim();
                         _returnValue.TKEY = _authorizeString.Trim();
                         _returnValue.OfficerPID = _officerPID.Trim();
                         _returnValue.OfficerCID = _officerCID.Trim();

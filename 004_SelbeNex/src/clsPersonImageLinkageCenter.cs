@@ -137,8 +137,7 @@ namespace SelbeNex
                         "LMS Office ID : " + _OFFICEID);
                     DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA officerInfor 
                         = new OfficerInfoForOnLineValidationWithDOPA();
-                    DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA getOfficerInfor
-                        = new OfficerInfoForOnLineValidationWithDOPA();
+                    DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA getOfficerInfor;
                         
                     // The officer's PID and CID are read from the smart card reader here. A null
                     // value would throw on Trim in the next check, and that exception ends up in
@@ -186,10 +185,10 @@ namespace SelbeNex
 
                         returnCode = jsonResponse.code.Trim();
                         returnMessage = jsonResponse.message.Trim();
-                        officerRandom = jsonResponse.Random.ToString().Trim();
-                        officerRandomLength = jsonResponse.RandomLength.ToString().Trim();
-                        officerRandomBin = jsonResponse.RandomBin.ToString().Trim();
-                        officerRandomBinLength = jsonResponse.RandomBinLength.ToString().Trim();
+                        officerRandom = jsonResponse.Random.Trim();
+                        officerRandomLength = jsonResponse.RandomLength.Trim();
+                        officerRandomBin = jsonResponse.RandomBin.Trim();
+                        officerRandomBinLength = jsonResponse.RandomBinLength.Trim();
                     }
 
                     // The service code is checked only after the using block, so the response is
@@ -222,7 +221,7 @@ namespace SelbeNex
                         // The length sent is the character count of the base64 text, not the byte
                         // count. For example, a 256-byte buffer encodes to 344 characters, so
                         // "344" is sent.
-                        userPinBUFLength = userPinBUF64.Length.ToString().Trim();
+                        userPinBUFLength = userPinBUF64.Length.ToString();
                     }
                     else
                     {
@@ -267,11 +266,11 @@ namespace SelbeNex
                         returnMessage = jsonResponse.message.Trim();
                         // Only AuthenticationString is carried forward as the token. The other
                         // fields are read but not used later in this method.
-                        returnAuthenticationString = jsonResponse.AuthenticationString.ToString().Trim();
-                        returnAuthenticationStringLength = jsonResponse.AuthenticationStringLength.ToString().Trim();
-                        returnAuthenBUF64 = jsonResponse.AuthenRBUF.ToString().Trim();
-                        returnAuthenBUFLength = jsonResponse.AuthenRBUFLength.ToString().Trim();
-                        authenExpireTime = jsonResponse.AuthenRetB.ToString().Trim();
+                        returnAuthenticationString = jsonResponse.AuthenticationString.Trim();
+                        returnAuthenticationStringLength = jsonResponse.AuthenticationStringLength.Trim();
+                        returnAuthenBUF64 = jsonResponse.AuthenRBUF.Trim();
+                        returnAuthenBUFLength = jsonResponse.AuthenRBUFLength.Trim();
+                        authenExpireTime = jsonResponse.AuthenRetB.Trim();
                     }
                     
                     if (returnCode != "0")
@@ -526,8 +525,7 @@ namespace SelbeNex
                         "LMS Office ID : " + _OFFICEID);
                     DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA officerInfor
                         = new OfficerInfoForOnLineValidationWithDOPA();
-                    DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA getOfficerInfor
-                        = new OfficerInfoForOnLineValidationWithDOPA();
+                    DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA getOfficerInfor;
 
                     getOfficerInfor = officerInfor.getOfficerInfor();
                     officerPID = getOfficerInfor.pid;
@@ -566,10 +564,10 @@ namespace SelbeNex
 
                         returnCode = jsonResponse.code.Trim();
                         returnMessage = jsonResponse.message.Trim();
-                        officerRandom = jsonResponse.Random.ToString().Trim();
-                        officerRandomLength = jsonResponse.RandomLength.ToString().Trim();
-                        officerRandomBin = jsonResponse.RandomBin.ToString().Trim();
-                        officerRandomBinLength = jsonResponse.RandomBinLength.ToString().Trim();
+                        officerRandom = jsonResponse.Random.Trim();
+                        officerRandomLength = jsonResponse.RandomLength.Trim();
+                        officerRandomBin = jsonResponse.RandomBin.Trim();
+                        officerRandomBinLength = jsonResponse.RandomBinLength.Trim();
                     }
 
                     if (returnCode != "0")
@@ -598,7 +596,7 @@ namespace SelbeNex
                     {
                         // This is the base64 character count. For example, 256 bytes encode to 344
                         // characters.
-                        userPinBUFLength = userPinBUF64.Length.ToString().Trim();
+                        userPinBUFLength = userPinBUF64.Length.ToString();
                     }
                     else
                     {
@@ -639,11 +637,11 @@ namespace SelbeNex
 
                         returnCode = jsonResponse.code.Trim();
                         returnMessage = jsonResponse.message.Trim();
-                        returnAuthenticationString = jsonResponse.AuthenticationString.ToString().Trim();
-                        returnAuthenticationStringLength = jsonResponse.AuthenticationStringLength.ToString().Trim();
-                        returnAuthenBUF64 = jsonResponse.AuthenRBUF.ToString().Trim();
-                        returnAuthenBUFLength = jsonResponse.AuthenRBUFLength.ToString().Trim();
-                        authenExpireTime = jsonResponse.AuthenRetB.ToString().Trim();
+                        returnAuthenticationString = jsonResponse.AuthenticationString.Trim();
+                        returnAuthenticationStringLength = jsonResponse.AuthenticationStringLength.Trim();
+                        returnAuthenBUF64 = jsonResponse.AuthenRBUF.Trim();
+                        returnAuthenBUFLength = jsonResponse.AuthenRBUFLength.Trim();
+                        authenExpireTime = jsonResponse.AuthenRetB.Trim();
                     }
 
                     if (returnCode != "0")

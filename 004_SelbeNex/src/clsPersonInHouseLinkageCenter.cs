@@ -137,7 +137,7 @@ namespace SelbeNex
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Target PID : " + _targetPID);
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => LMS Office ID : " + _OFFICEID);
                     OfficerInfoForOnLineValidationWithDOPA objOfficer = new OfficerInfoForOnLineValidationWithDOPA();
-                    OfficerInfoForOnLineValidationWithDOPA objResultX = new OfficerInfoForOnLineValidationWithDOPA();
+                    OfficerInfoForOnLineValidationWithDOPA objResultX;
                     // Officer PID and CID come from the inserted card, not from
                     // OFFICEPID/OFFICECID. Both must be non-blank before any network call is made.
                     objResultX = objOfficer.getOfficerInfor();
@@ -174,10 +174,10 @@ namespace SelbeNex
 
                         strReturnCode = jsonResponse.code.Trim();
                         strResponseMsg = jsonResponse.message.Trim();
-                        strRandomString = jsonResponse.Random.ToString().Trim();
-                        strRandomString_Length = jsonResponse.RandomLength.ToString().Trim();
-                        strRandomString_Bin = jsonResponse.RandomBin.ToString().Trim();
-                        strRandomString_Bin_Length = jsonResponse.RandomBinLength.ToString().Trim();
+                        strRandomString = jsonResponse.Random.Trim();
+                        strRandomString_Length = jsonResponse.RandomLength.Trim();
+                        strRandomString_Bin = jsonResponse.RandomBin.Trim();
+                        strRandomString_Bin_Length = jsonResponse.RandomBinLength.Trim();
                     }
                     finally
                     {
@@ -206,7 +206,7 @@ namespace SelbeNex
                     {
                         // The length is the character count of the card output. For example, a
                         // 256-character output sends "256" as the last URL segment.
-                        strPIN_CData_Length = strPIN_RetCode.Length.ToString().Trim();
+                        strPIN_CData_Length = strPIN_RetCode.Length.ToString();
                     }
                     else
                     {
@@ -240,11 +240,11 @@ namespace SelbeNex
                         strResponseMsg = jsonResponse.message.Trim();
                         // The AuthenticationString becomes the session key. It is used for the
                         // household call below and returned to the client for reuse as TKEY.
-                        strTKey = jsonResponse.AuthenticationString.ToString().Trim();
-                        strTKey_Length = jsonResponse.AuthenticationStringLength.ToString().Trim();
-                        strTK_RBUF = jsonResponse.AuthenRBUF.ToString().Trim();
-                        strTK_RBUF_Length = jsonResponse.AuthenRBUFLength.ToString().Trim();
-                        strTK_RT_B = jsonResponse.AuthenRetB.ToString().Trim();
+                        strTKey = jsonResponse.AuthenticationString.Trim();
+                        strTKey_Length = jsonResponse.AuthenticationStringLength.Trim();
+                        strTK_RBUF = jsonResponse.AuthenRBUF.Trim();
+                        strTK_RBUF_Length = jsonResponse.AuthenRBUFLength.Trim();
+                        strTK_RT_B = jsonResponse.AuthenRetB.Trim();
                     }
                     finally
                     {

@@ -104,7 +104,6 @@ namespace SelbeNex
                     DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA returnOfficerInfoForOnLineValidationWithDOPA;
 
                     centralRegistryDOPA = new DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA();
-                    returnOfficerInfoForOnLineValidationWithDOPA = new DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA();
                     returnOfficerInfoForOnLineValidationWithDOPA = centralRegistryDOPA.getOfficerInfor();
 
                     tmpOfficePID = returnOfficerInfoForOnLineValidationWithDOPA.pid;
@@ -132,10 +131,10 @@ namespace SelbeNex
                         logResCode = jsonResponse.code.Trim();
                         logResMessage = jsonResponse.message.Trim();
 
-                        tmpResultDescription = jsonResponse.Random.ToString().Trim();
-                        tmpRandomLength = jsonResponse.RandomLength.ToString().Trim();
-                        tmpBase64BinaryString = jsonResponse.RandomBin.ToString().Trim();
-                        tmpRNDLength = jsonResponse.RandomBinLength.ToString().Trim();
+                        tmpResultDescription = jsonResponse.Random.Trim();
+                        tmpRandomLength = jsonResponse.RandomLength.Trim();
+                        tmpBase64BinaryString = jsonResponse.RandomBin.Trim();
+                        tmpRNDLength = jsonResponse.RandomBinLength.Trim();
                     }
 
                     if (logResCode != "0")
@@ -159,7 +158,7 @@ namespace SelbeNex
 
                     if (tmpGetValueReturn == 0)
                     {
-                        tmpEncryptedData_hexstring_LENGTH = tmpEncryptedData_hexstring_len.Length.ToString().Trim();
+                        tmpEncryptedData_hexstring_LENGTH = tmpEncryptedData_hexstring_len.Length.ToString();
                     }
                     else
                     {
@@ -173,7 +172,7 @@ namespace SelbeNex
                     tmpRequestAuthorize_ENCRYPT = tmpBaseURI + @"/ICTCMSODOPInterChange.RequestAuthen.svc/ICTCMSORequestAuthenticationService/data/";
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => " + logStepInfo);
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to get Authentication");
-                    tmpRequestAuthorize_ENCRYPT += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + tmpOfficePID + "/" + tmpOfficeCID + "/" + tmpBase64BinaryString + "" + "/" + tmpEncryptedData_hexstring_len + "/" + tmpEncryptedData_hexstring_LENGTH;
+                    tmpRequestAuthorize_ENCRYPT += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + tmpOfficePID + "/" + tmpOfficeCID + "/" + tmpBase64BinaryString + "/" + tmpEncryptedData_hexstring_len + "/" + tmpEncryptedData_hexstring_LENGTH;
 
                     request = (HttpWebRequest)WebRequest.Create(tmpRequestAuthorize_ENCRYPT);
 
@@ -190,12 +189,12 @@ namespace SelbeNex
                         logResCode = jsonResponse.code.Trim();
                         logResMessage = jsonResponse.message.Trim();
 
-                        tmpRequestAuthorize_RANDOM = jsonResponse.AuthenticationString.ToString().Trim();
-                        tmpRequestAuthorize_RANDOM_LENGTH = jsonResponse.AuthenticationStringLength.ToString().Trim();
+                        tmpRequestAuthorize_RANDOM = jsonResponse.AuthenticationString.Trim();
+                        tmpRequestAuthorize_RANDOM_LENGTH = jsonResponse.AuthenticationStringLength.Trim();
 
-                        tmpEncryptedData_hexstring = jsonResponse.AuthenRBUF.ToString().Trim();
-                        tmpEncryptedData_hexstring_LENGTH = jsonResponse.AuthenRBUFLength.ToString().Trim();
-                        tmpEncryptedData_hexstring_First16Byte = jsonResponse.AuthenRetB.ToString().Trim();
+                        tmpEncryptedData_hexstring = jsonResponse.AuthenRBUF.Trim();
+                        tmpEncryptedData_hexstring_LENGTH = jsonResponse.AuthenRBUFLength.Trim();
+                        tmpEncryptedData_hexstring_First16Byte = jsonResponse.AuthenRetB.Trim();
                     }
 
                     if (logResCode != "0")

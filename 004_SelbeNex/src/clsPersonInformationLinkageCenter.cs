@@ -77,7 +77,7 @@ namespace SelbeNex
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Target PID : " + _targetPID);
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => LMS Office ID : " + _OFFICEID);
                     OfficerInfoForOnLineValidationWithDOPA oPR = new DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA();
-                    OfficerInfoForOnLineValidationWithDOPA oREt = new DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA();
+                    OfficerInfoForOnLineValidationWithDOPA oREt;
                     oREt = oPR.getOfficerInfor();
                     apiRequestPID = oREt.pid;
                     apiRequestCID = oREt.cid;
@@ -86,7 +86,7 @@ namespace SelbeNex
                         throw (new System.Exception("Cannot get PID from officer's card."));
                     }
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Get Random String : Office PID = " + apiRequestPID);
-                    apiRequestPath += "" + Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + apiRequestPID + "/" + apiRequestCID + "/" + _OFFICEID + "";
+                    apiRequestPath += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + apiRequestPID + "/" + apiRequestCID + "/" + _OFFICEID;
                     HttpWebRequest wrGETURL = WebRequest.Create(apiRequestPath) as HttpWebRequest;
                     using (HttpWebResponse respGETURL = wrGETURL.GetResponse() as HttpWebResponse)
                     {
@@ -97,10 +97,10 @@ namespace SelbeNex
                         var oGetRandReturn = pResp as returnResultOfRandomProcess;
                         strApiReturnCode = oGetRandReturn.code.Trim();
                         strApiReturnMsg = oGetRandReturn.message.Trim();
-                        apiRequestRandom = oGetRandReturn.Random.ToString().Trim();
-                        apiRequestRandomLength = oGetRandReturn.RandomLength.ToString().Trim();
-                        apiRequestRandomBin = oGetRandReturn.RandomBin.ToString().Trim();
-                        apiRequestRandomBinLength = oGetRandReturn.RandomBinLength.ToString().Trim();
+                        apiRequestRandom = oGetRandReturn.Random.Trim();
+                        apiRequestRandomLength = oGetRandReturn.RandomLength.Trim();
+                        apiRequestRandomBin = oGetRandReturn.RandomBin.Trim();
+                        apiRequestRandomBinLength = oGetRandReturn.RandomBinLength.Trim();
                     }
                     if (strApiReturnCode != "0")
                     {
@@ -121,7 +121,7 @@ namespace SelbeNex
                     iRetCardPin = oCard.VerifyOfficerPin(apiRequestRandomBin, ref sRetMessage, ref apiRequestPIN_ENC, ref apiRequestPIN);
                     if (iRetCardPin == 0)
                     {
-                        apiRequestPIN_ENCLength = apiRequestPIN.Length.ToString().Trim();
+                        apiRequestPIN_ENCLength = apiRequestPIN.Length.ToString();
                     }
                     else
                     {
@@ -135,7 +135,7 @@ namespace SelbeNex
                     apiRequestPath = apiRequestHeader + "/IXROVIKDOPInterChange.RequestAuthen.svc/IXROVIKRequestAuthenticationService/data/";
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => " + actInfo);
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to get Authentication");
-                    string apiRequestAuthenParam = "" + Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + apiRequestPID + "/" + apiRequestCID + "/" + apiRequestRandomBin + "/" + apiRequestPIN ;
+                    string apiRequestAuthenParam = Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + apiRequestPID + "/" + apiRequestCID + "/" + apiRequestRandomBin + "/" + apiRequestPIN ;
                     apiRequestAuthenParam = apiRequestAuthenParam + "/" + apiRequestPIN_ENCLength ;
                     apiRequestPath = apiRequestPath + apiRequestAuthenParam;
                     HttpWebRequest wrGETURL_REQAUTH = WebRequest.Create(apiRequestPath) as HttpWebRequest;
@@ -148,11 +148,11 @@ namespace SelbeNex
                         var oGetAuthenReturn = pResp as returnResultOfMSASReqIntAuthen;
                         strApiReturnCode = oGetAuthenReturn.code.Trim();
                         strApiReturnMsg = oGetAuthenReturn.message.Trim();
-                        apiRequestAuthenticationString = oGetAuthenReturn.AuthenticationString.ToString().Trim();
-                        apiRequestAuthenticationStringLength = oGetAuthenReturn.AuthenticationStringLength.ToString().Trim();
-                        apiRequestAuthenRBUF = oGetAuthenReturn.AuthenRBUF.ToString().Trim();
-                        apiRequestAuthenRBUFLength = oGetAuthenReturn.AuthenRBUFLength.ToString().Trim();
-                        apiRequestAuthenRetB = oGetAuthenReturn.AuthenRetB.ToString().Trim();
+                        apiRequestAuthenticationString = oGetAuthenReturn.AuthenticationString.Trim();
+                        apiRequestAuthenticationStringLength = oGetAuthenReturn.AuthenticationStringLength.Trim();
+                        apiRequestAuthenRBUF = oGetAuthenReturn.AuthenRBUF.Trim();
+                        apiRequestAuthenRBUFLength = oGetAuthenReturn.AuthenRBUFLength.Trim();
+                        apiRequestAuthenRetB = oGetAuthenReturn.AuthenRetB.Trim();
                     }
                     if (strApiReturnCode != "0")
                     {
@@ -176,13 +176,13 @@ namespace SelbeNex
                 {
                     apiRequestPath = apiRequestHeader + "/IXROVIKDOPInterChange.RequestPersonalInformation.svc/IXROVIKRequestPersonalInformationService/data/";
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to get Person information");
-                    apiRequestPath = "" + apiRequestPath + "" +
+                    apiRequestPath = apiRequestPath +
                                 Uri.EscapeDataString(_userName) + "/" +
                                 Uri.EscapeDataString(_password.Trim()) + "/" +
                                 apiRequestPID.Trim() + "/" +
                                 apiRequestCID.Trim() + "/" +
                                 apiRequestAuthenticationString.Trim() + "/" +
-                                _targetPID.Trim() + "";
+                                _targetPID.Trim();
                 }
                 else
                 {
@@ -219,12 +219,12 @@ namespace SelbeNex
                     rt.firstName = jsonResponse.firstName.Trim();
                     rt.lastName = jsonResponse.lastName.Trim();
                     rt.gender = jsonResponse.gender.Trim();
-                    String sBirthDate = "" + jsonResponse.dateofbirth.Trim().Substring(6, 2) + "/" + jsonResponse.dateofbirth.Trim().Substring(4, 2) + "/" + jsonResponse.dateofbirth.Trim().Substring(0, 4) + "";
+                    String sBirthDate = jsonResponse.dateofbirth.Trim().Substring(6, 2) + "/" + jsonResponse.dateofbirth.Trim().Substring(4, 2) + "/" + jsonResponse.dateofbirth.Trim().Substring(0, 4);
                     rt.dateofbirth = sBirthDate;
                     rt.nationality = jsonResponse.nationality.Trim();
                     rt.homestatus = jsonResponse.homestatus.Trim();
                     rt.personstatus = jsonResponse.personstatus.Trim();
-                    String sMovedate = "" + jsonResponse.moveindate.Trim().Substring(6, 2) + "/" + jsonResponse.moveindate.Trim().Substring(4, 2) + "/" + jsonResponse.moveindate.Trim().Substring(0, 4) + "";
+                    String sMovedate = jsonResponse.moveindate.Trim().Substring(6, 2) + "/" + jsonResponse.moveindate.Trim().Substring(4, 2) + "/" + jsonResponse.moveindate.Trim().Substring(0, 4);
                     rt.moveindate = sMovedate;
                     rt.age = jsonResponse.age.Trim();
                     rt.fatherpid = jsonResponse.fatherpid.Trim();

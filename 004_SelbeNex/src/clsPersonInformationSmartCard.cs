@@ -102,7 +102,7 @@ namespace SelbeNex
             catch (Exception ex) 
             {
                 hdr.ErrorCode = "1";
-                hdr.Message = "Error step : " + iCurrentProcessStep.ToString() + ": " + ex.Message.ToString().Trim().Replace("\r\n"," -> ");
+                hdr.Message = "Error step : " + iCurrentProcessStep.ToString() + ": " + ex.Message.Trim().Replace("\r\n"," -> ");
                 fileImgPath = "";
                 Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Read Smart Card Failure");
                 Console.WriteLine(hdr.Message);
