@@ -66,7 +66,7 @@ Public Class PeopleData
 
         'load list reader
         plresult = SCAPI_COM.List_Reader(reader_list, iErrArray)
-        If plresult <> 0 Then
+        If plresult <> SCAPI_STATUS.SCAPI_SUCCESS Then
             SCAPI_STATUS.error_msg("List_Reader", plresult, iErrArray)
             Return Nothing
         End If
@@ -77,24 +77,24 @@ Public Class PeopleData
             ' An empty or blank reader name falls back to the first listed reader.
             plresult = SCAPI_COM.Open_Reader(reader_list(0), iReader, iErrArray)
         End If
-        If plresult <> 0 Then
+        If plresult <> SCAPI_STATUS.SCAPI_SUCCESS Then
             SCAPI_STATUS.error_msg("Open_Reader", plresult, iErrArray)
             Return Nothing
         End If
         'select applet
         If AddressType = "MOI5_AID" Then
-            plresult = SCAPI_COM.Select_Applet("A000000054480005", iErrArray)
+            plresult = SCAPI_COM.Select_Applet(SCAPI_COM.MOI5_AID, iErrArray)
         ElseIf AddressType = "NHSO_AID" Then
-            plresult = SCAPI_COM.Select_Applet("A000000054480083", iErrArray)
+            plresult = SCAPI_COM.Select_Applet(SCAPI_COM.NHSO_AID, iErrArray)
         ElseIf AddressType = "ADM_AID" Then
-            plresult = SCAPI_COM.Select_Applet("A000000084060002", iErrArray)
+            plresult = SCAPI_COM.Select_Applet(SCAPI_COM.ADM_AID, iErrArray)
         Else
             ' Any AddressType other than the three named values selects this applet and reads the
             ' full personal record.
-            plresult = SCAPI_COM.Select_Applet("A000000054480001", iErrArray)
+            plresult = SCAPI_COM.Select_Applet(SCAPI_COM.MOI_AID, iErrArray)
         End If
 
-        If plresult <> 0 Then
+        If plresult <> SCAPI_STATUS.SCAPI_SUCCESS Then
             SCAPI_COM.close_reader()
             SCAPI_STATUS.error_msg("Select_Applet", plresult, iErrArray)
             Return Nothing
@@ -108,7 +108,7 @@ Public Class PeopleData
         iLen = 5670
         sFileContent = StrDup(iLen, " ")
         plresult = SCAPI_OPE.Read_Data(iReader, iStart, iDataLen, iLen, sFileContent, iErrArray)
-        If plresult <> 0 Then
+        If plresult <> SCAPI_STATUS.SCAPI_SUCCESS Then
             SCAPI_COM.close_reader()
             SCAPI_STATUS.error_msg("Read_Data", plresult, iErrArray)
             Return Nothing

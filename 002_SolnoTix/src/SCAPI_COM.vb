@@ -133,7 +133,6 @@ Public Module SCAPI_COM
             Return rc
         End If
 
-        m_atr = Space(atr_len * 2 + 1)
         ' m_atr keeps the ATR for later callers, with padding trimmed.
         m_atr = Trim(atr)
         cardsn = New String(" "c, 1000)

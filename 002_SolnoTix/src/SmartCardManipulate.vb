@@ -16,7 +16,7 @@ Public Class SmartCardManipulate
 
 		' A nonzero return means failure; ListOfSmartCardReader then stays Nothing, so callers
 		' check ErrorCode before using it.
-		If (RetValue <> 0) Then
+		If (RetValue <> SCAPI_STATUS.SCAPI_SUCCESS) Then
 			get_list_of_reader.ErrorCode = readerErrorCode
 			SCAPI_STATUS.error_msg("List_Reader", RetValue, readerErrorCode)
 		Else
