@@ -134,7 +134,6 @@ Public Class LinkageCenterInterface
     Public FoundationData As LinkageCenterFoundationData
 
     Public Function getPersonalInformation(ByVal ReqtPID As String, ByVal ReqtCID As String, ByVal TKey As String, ByVal TagetPID As String) As LinkageCenterInterface
-        getPersonalInformation = New LinkageCenterInterface
         Dim PersonalInfo As LinkageCenterInterface = New LinkageCenterInterface
 
         ' Results start as empty strings, so callers reading a failed lookup see "" rather than
@@ -297,7 +296,6 @@ Public Class LinkageCenterInterface
     End Function
 
     Public Function getHouseInformation(ByVal ReqtPID As String, ByVal ReqtCID As String, ByVal TKey As String, ByVal TagetPID As String) As LinkageCenterInterface
-        getHouseInformation = New LinkageCenterInterface
 
         Dim tempData As LinkageCenterInterface = New LinkageCenterInterface
         ' Unlike the personal lookup, ErrorCode starts as "0". The result reads as success unless
@@ -414,7 +412,6 @@ Public Class LinkageCenterInterface
     End Function
 
     Public Function getFoundationInformation(ByVal ReqtPID As String, ByVal ReqtCID As String, ByVal TKey As String, ByVal TagetPID As String) As LinkageCenterInterface
-        getFoundationInformation = New LinkageCenterInterface
 
         Dim tempData As LinkageCenterInterface = New LinkageCenterInterface
         tempData.ErrorCode = "0"
@@ -489,7 +486,6 @@ Public Class LinkageCenterInterface
     End Function
 
     Public Function getAssociationInformation(ByVal ReqtPID As String, ByVal ReqtCID As String, ByVal TKey As String, ByVal TagetPID As String) As LinkageCenterInterface
-        getAssociationInformation = New LinkageCenterInterface
 
         Dim tempData As LinkageCenterInterface = New LinkageCenterInterface
         tempData.ErrorCode = "0"
@@ -560,7 +556,6 @@ Public Class LinkageCenterInterface
     End Function
 
     Public Function getPersonalInformationByName(ByVal ReqtPID As String, ByVal ReqtCID As String, ByVal TKey As String, ByVal FirstName As String, ByVal LastName As String, ByVal RecordNumber As String) As LinkageCenterInterface
-        getPersonalInformationByName = New LinkageCenterInterface
         Dim PersonalInfo As LinkageCenterInterface = New LinkageCenterInterface
 
         PersonalInfo.pPID = ""
@@ -750,7 +745,6 @@ Public Class LinkageCenterInterface
     Sub writeTextFile(ByVal TextToWrite As String)
 
         Try
-            Dim step_info As String = "Write log file"
             Dim objWriter As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(LogFile, True)
             objWriter.WriteLine(Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & " => " & TextToWrite)
             objWriter.Close()

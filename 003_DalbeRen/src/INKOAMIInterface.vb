@@ -188,8 +188,8 @@ Public Class INKOAMIInterface
             RET.ErrorCode = "ERROR-GETRANDOM"
             ' The message includes the stack trace but not ex.Message, so the text of the
             ' exceptions thrown above is not returned.
-            RET.Message = "[AMI][INKOAMIInterface.GetRandomStringFromDOP] -> Error when try to check return condition from DOPA in Get Random process => RequstRandomProcessStatus = " & RequstRandomProcessStatus & " [" & SCAPI_STATUS.ShowErrRenlanex(RequstRandomProcessStatus.ToString.Trim) & "]; ProcessReturnxCheck => " & ProcessReturnxCheck & " [" & ProcessCheck2 & "]" _
-                & "; StackTrace -> " & ex.StackTrace.ToString.Replace("'", "")
+            RET.Message = "[AMI][INKOAMIInterface.GetRandomStringFromDOP] -> Error when try to check return condition from DOPA in Get Random process => RequstRandomProcessStatus = " & RequstRandomProcessStatus & " [" & SCAPI_STATUS.ShowErrRenlanex(RequstRandomProcessStatus.Trim) & "]; ProcessReturnxCheck => " & ProcessReturnxCheck & " [" & ProcessCheck2 & "]" _
+                & "; StackTrace -> " & ex.StackTrace.Replace("'", "")
         End Try
 
         Return RET
@@ -307,8 +307,8 @@ Public Class INKOAMIInterface
 
         Catch ex As Exception
             instance.ErrorCode = "ERROR-AUTHORIZE"
-            instance.Message = "[AMI][DalbeRen->INKOAMIInterface->getMsasReqIntAuth] -> Message -> " & ex.Message.ToString.Trim _
-            & "; StackTrace -> " & ex.StackTrace.ToString.Trim.Replace("'", "")
+            instance.Message = "[AMI][DalbeRen->INKOAMIInterface->getMsasReqIntAuth] -> Message -> " & ex.Message.Trim _
+            & "; StackTrace -> " & ex.StackTrace.Trim.Replace("'", "")
         End Try
 
         Return instance
@@ -762,7 +762,7 @@ Public Class INKOAMIInterface
 
         Catch ex As Exception
             instance.ErrorCode = "ERROR-AMI"
-            instance.Message = "[AMI][DalbeRen->INKOAMIInterface->getHouseInformation]" & ex.Message & "; " & Processstep & "; StackTrace -> " & ex.StackTrace.ToString.Replace("'", "")
+            instance.Message = "[AMI][DalbeRen->INKOAMIInterface->getHouseInformation]" & ex.Message & "; " & Processstep & "; StackTrace -> " & ex.StackTrace.Replace("'", "")
         End Try
 
         Return instance
@@ -852,7 +852,7 @@ Public Class INKOAMIInterface
 
         Catch ex As Exception
             instance.ErrorCode = "ERROR-AMI"
-            instance.Message = "[AMI][DalbeRen->INKOAMIInterface->getPersonalInformationEnglish] Error message -> " & ex.Message & "; Step info = " & Processstep & "; StackTrace -> " & ex.StackTrace.ToString.Replace("'", "")
+            instance.Message = "[AMI][DalbeRen->INKOAMIInterface->getPersonalInformationEnglish] Error message -> " & ex.Message & "; Step info = " & Processstep & "; StackTrace -> " & ex.StackTrace.Replace("'", "")
         End Try
 
         Return instance
@@ -947,7 +947,7 @@ Public Class INKOAMIInterface
 
         Catch ex As Exception
             instance.ErrorCode = "ERROR-AMI"
-            instance.Message = "[AMI][DalbeRen->INKOAMIInterface->getPersonalImage] Error message -> " & ex.Message & "; Step info = " & Processstep & "; StackTrace -> " & ex.StackTrace.ToString.Replace("'", "")
+            instance.Message = "[AMI][DalbeRen->INKOAMIInterface->getPersonalImage] Error message -> " & ex.Message & "; Step info = " & Processstep & "; StackTrace -> " & ex.StackTrace.Replace("'", "")
         End Try
 
         Return instance
