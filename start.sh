@@ -5,9 +5,9 @@
 set -e
 cd "$(dirname "$0")"
 make -s -C stubs
-dotnet build -nologo -v q 004_SelbeNex/src/SelbeNex.csproj >/dev/null
-port=$(sed -n 's|.*key="ixrovikrequest" value="http://127.0.0.1:\([0-9]*\).*|\1|p' 004_SelbeNex/src/App.config)
+dotnet build -nologo -v q SelbeNex/src/SelbeNex.csproj >/dev/null
+port=$(sed -n 's|.*key="ixrovikrequest" value="http://127.0.0.1:\([0-9]*\).*|\1|p' SelbeNex/src/App.config)
 python3 stubs/interchange.py "$port" &
 trap 'kill $!' EXIT
-cd 004_SelbeNex/src/bin/Debug/net48
+cd SelbeNex/src/bin/Debug/net48
 LD_LIBRARY_PATH="$OLDPWD/stubs/bin:${LD_LIBRARY_PATH:-}" mono SelbeNex.exe
