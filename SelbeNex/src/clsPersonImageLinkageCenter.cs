@@ -104,7 +104,7 @@ namespace SelbeNex
             string officerRandom = "", officerRandomLength="", officerRandomBin="", officerRandomBinLength="";
             string returnAuthenticationString="", returnAuthenticationStringLength="";
             string returnAuthenBUF64 = "", returnAuthenBUFLength = "";
-            string authenExpireTime = "";
+            string authenRetB = "";
 
             string s = "";
 
@@ -270,7 +270,7 @@ namespace SelbeNex
                         returnAuthenticationStringLength = jsonResponse.AuthenticationStringLength.Trim();
                         returnAuthenBUF64 = jsonResponse.AuthenRBUF.Trim();
                         returnAuthenBUFLength = jsonResponse.AuthenRBUFLength.Trim();
-                        authenExpireTime = jsonResponse.AuthenRetB.Trim();
+                        authenRetB = jsonResponse.AuthenRetB.Trim();
                     }
                     
                     if (returnCode != "0")
@@ -494,7 +494,7 @@ namespace SelbeNex
             string officerRandom = "", officerRandomLength = "", officerRandomBin = "", officerRandomBinLength = "";
             string returnAuthenticationString = "", returnAuthenticationStringLength = "";
             string returnAuthenBUF64 = "", returnAuthenBUFLength = "";
-            string authenExpireTime = "";
+            string authenRetB = "";
 
             string s = "";
 
@@ -641,7 +641,7 @@ namespace SelbeNex
                         returnAuthenticationStringLength = jsonResponse.AuthenticationStringLength.Trim();
                         returnAuthenBUF64 = jsonResponse.AuthenRBUF.Trim();
                         returnAuthenBUFLength = jsonResponse.AuthenRBUFLength.Trim();
-                        authenExpireTime = jsonResponse.AuthenRetB.Trim();
+                        authenRetB = jsonResponse.AuthenRetB.Trim();
                     }
 
                     if (returnCode != "0")

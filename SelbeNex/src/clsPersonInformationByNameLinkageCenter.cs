@@ -62,28 +62,28 @@ namespace SelbeNex
             string tmpOfficePID = "";
             string tmpOfficeCID = "";
 
-            string tmpRNDLength = "";
+            string tmpRandomBinLength = "";
             var logResCode = "";
             var logResMessage = "";
 
-            string tmpRequestAuthorize_RANDOM = "";
-            string tmpRequestAuthorize_RANDOM_LENGTH = "";
+            string tmpAuthenticationString = "";
+            string tmpAuthenticationStringLength = "";
 
-            string tmpRequestAuthorize_ENCRYPT = "";
+            string tmpRequestURI = "";
 
-            string tmpRandomXML = "";
-            string tmpResultDescription = "";
-            string tmpBase64BinaryString = "";
+            string tmpRandomURI = "";
+            string tmpRandom = "";
+            string tmpRandomBin = "";
             string tmpRandomLength = "";
             int tmpGetValueReturn = -1;
             string tmpcardData = "";
             string tmpEncryptedData_hexstring;
-            string tmpEncryptedData_hexstring_len;
+            string tmpCardAnswerText;
             string tmpEncryptedData_hexstring_LENGTH;
-            string tmpEncryptedData_hexstring_First16Byte;
+            string tmpAuthenRetB;
 
 
-            CardInterOperate add;
+            CardInterOperate cardInterOperate;
             HttpWebRequest request;
 
             try
@@ -95,19 +95,19 @@ namespace SelbeNex
                 {
                     // 1. Get Random
                     logStepInfo = "Get Random from DOPA";
-                    tmpRandomXML = tmpBaseURI + @"/ICTCMSODOPInterChange.RequestRandom.svc/ICTCMSORequestRandomService/data/";
+                    tmpRandomURI = tmpBaseURI + @"/ICTCMSODOPInterChange.RequestRandom.svc/ICTCMSORequestRandomService/data/";
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => " + logStepInfo + " : Request to get Random String");
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Target PID : " + _targetPID);
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => LMS Office ID : " + _OFFICEID);
 
-                    DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA centralRegistryDOPA;
-                    DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA returnOfficerInfoForOnLineValidationWithDOPA;
+                    DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA officerCard;
+                    DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA officerInfo;
 
-                    centralRegistryDOPA = new DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA();
-                    returnOfficerInfoForOnLineValidationWithDOPA = centralRegistryDOPA.getOfficerInfor();
+                    officerCard = new DOPOnLineInterfaceClassLibrary.OfficerInfoForOnLineValidationWithDOPA();
+                    officerInfo = officerCard.getOfficerInfor();
 
-                    tmpOfficePID = returnOfficerInfoForOnLineValidationWithDOPA.pid;
-                    tmpOfficeCID = returnOfficerInfoForOnLineValidationWithDOPA.cid;
+                    tmpOfficePID = officerInfo.pid;
+                    tmpOfficeCID = officerInfo.cid;
 
                     if (tmpOfficePID.Trim() == "" || tmpOfficeCID.Trim() == "")
                     {
@@ -115,9 +115,9 @@ namespace SelbeNex
                     }
 
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Get Random String : Office PID = " + tmpOfficePID);
-                    tmpRandomXML += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + tmpOfficePID + "/" + tmpOfficeCID + "/" + _OFFICEID;
+                    tmpRandomURI += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + tmpOfficePID + "/" + tmpOfficeCID + "/" + _OFFICEID;
 
-                    request = (HttpWebRequest)WebRequest.Create(tmpRandomXML);
+                    request = (HttpWebRequest)WebRequest.Create(tmpRandomURI);
 
                     using (HttpWebResponse response = (HttpWebResponse)request.GetResponse())
                     {
@@ -131,10 +131,10 @@ namespace SelbeNex
                         logResCode = jsonResponse.code.Trim();
                         logResMessage = jsonResponse.message.Trim();
 
-                        tmpResultDescription = jsonResponse.Random.Trim();
+                        tmpRandom = jsonResponse.Random.Trim();
                         tmpRandomLength = jsonResponse.RandomLength.Trim();
-                        tmpBase64BinaryString = jsonResponse.RandomBin.Trim();
-                        tmpRNDLength = jsonResponse.RandomBinLength.Trim();
+                        tmpRandomBin = jsonResponse.RandomBin.Trim();
+                        tmpRandomBinLength = jsonResponse.RandomBinLength.Trim();
                     }
 
                     if (logResCode != "0")
@@ -148,33 +148,33 @@ namespace SelbeNex
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Verify PIN");
 
                     tmpGetValueReturn = -1;
-                    string tmpResultDescription2 = "";
+                    string tmpPinMessage = "";
 
                     tmpcardData = "";
                     tmpEncryptedData_hexstring = "";
-                    tmpEncryptedData_hexstring_len = "";
-                    add = new CardInterOperate();
-                    tmpGetValueReturn = add.VerifyOfficerPin(tmpBase64BinaryString, ref tmpResultDescription2, ref tmpEncryptedData_hexstring, ref tmpEncryptedData_hexstring_len);
+                    tmpCardAnswerText = "";
+                    cardInterOperate = new CardInterOperate();
+                    tmpGetValueReturn = cardInterOperate.VerifyOfficerPin(tmpRandomBin, ref tmpPinMessage, ref tmpEncryptedData_hexstring, ref tmpCardAnswerText);
 
                     if (tmpGetValueReturn == 0)
                     {
-                        tmpEncryptedData_hexstring_LENGTH = tmpEncryptedData_hexstring_len.Length.ToString();
+                        tmpEncryptedData_hexstring_LENGTH = tmpCardAnswerText.Length.ToString();
                     }
                     else
                     {
-                        throw new Exception("Verify PIN Error, message = " + tmpResultDescription2);
+                        throw new Exception("Verify PIN Error, message = " + tmpPinMessage);
                     }
 
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Verify PIN : Done");
 
                     // 2. Send Random with CITIZEN CARD to Midleware for generate Authentication Key
                     logStepInfo = "Get Authorize from DOPA";
-                    tmpRequestAuthorize_ENCRYPT = tmpBaseURI + @"/ICTCMSODOPInterChange.RequestAuthen.svc/ICTCMSORequestAuthenticationService/data/";
+                    tmpRequestURI = tmpBaseURI + @"/ICTCMSODOPInterChange.RequestAuthen.svc/ICTCMSORequestAuthenticationService/data/";
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => " + logStepInfo);
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to get Authentication");
-                    tmpRequestAuthorize_ENCRYPT += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + tmpOfficePID + "/" + tmpOfficeCID + "/" + tmpBase64BinaryString + "/" + tmpEncryptedData_hexstring_len + "/" + tmpEncryptedData_hexstring_LENGTH;
+                    tmpRequestURI += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + tmpOfficePID + "/" + tmpOfficeCID + "/" + tmpRandomBin + "/" + tmpCardAnswerText + "/" + tmpEncryptedData_hexstring_LENGTH;
 
-                    request = (HttpWebRequest)WebRequest.Create(tmpRequestAuthorize_ENCRYPT);
+                    request = (HttpWebRequest)WebRequest.Create(tmpRequestURI);
 
                     using (HttpWebResponse responseAuthorize = (HttpWebResponse)request.GetResponse())
                     {
@@ -189,12 +189,12 @@ namespace SelbeNex
                         logResCode = jsonResponse.code.Trim();
                         logResMessage = jsonResponse.message.Trim();
 
-                        tmpRequestAuthorize_RANDOM = jsonResponse.AuthenticationString.Trim();
-                        tmpRequestAuthorize_RANDOM_LENGTH = jsonResponse.AuthenticationStringLength.Trim();
+                        tmpAuthenticationString = jsonResponse.AuthenticationString.Trim();
+                        tmpAuthenticationStringLength = jsonResponse.AuthenticationStringLength.Trim();
 
                         tmpEncryptedData_hexstring = jsonResponse.AuthenRBUF.Trim();
                         tmpEncryptedData_hexstring_LENGTH = jsonResponse.AuthenRBUFLength.Trim();
-                        tmpEncryptedData_hexstring_First16Byte = jsonResponse.AuthenRetB.Trim();
+                        tmpAuthenRetB = jsonResponse.AuthenRetB.Trim();
                     }
 
                     if (logResCode != "0")
@@ -208,7 +208,7 @@ namespace SelbeNex
                 {
                     tmpOfficePID = OFFICEPID;
                     tmpOfficeCID = OFFICECID;
-                    tmpRequestAuthorize_RANDOM = TKEY.Trim();
+                    tmpAuthenticationString = TKEY.Trim();
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Use Authorize from client");
 
                 }
@@ -218,10 +218,10 @@ namespace SelbeNex
 
                 if (_targetFirstName.Trim().Length > 0 && _targetLastName.Trim().Length > 0)
                 {
-                    tmpRequestAuthorize_ENCRYPT = tmpBaseURI + @"/ICTCMSODOPInterChange.RequestPersonalInformationByName.svc/ICTCMSORequestPersonalInformationByNameService/data/";
+                    tmpRequestURI = tmpBaseURI + @"/ICTCMSODOPInterChange.RequestPersonalInformationByName.svc/ICTCMSORequestPersonalInformationByNameService/data/";
 
-                    tmpRequestAuthorize_ENCRYPT += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + Uri.EscapeDataString(tmpOfficePID.Trim()) + "/" + Uri.EscapeDataString(tmpOfficeCID.Trim()) + "/"
-                    + Uri.EscapeDataString(tmpRequestAuthorize_RANDOM.Trim()) + "/" + Uri.EscapeDataString(_targetFirstName.Trim())
+                    tmpRequestURI += Uri.EscapeDataString(_userName) + "/" + Uri.EscapeDataString(_password) + "/" + Uri.EscapeDataString(tmpOfficePID.Trim()) + "/" + Uri.EscapeDataString(tmpOfficeCID.Trim()) + "/"
+                    + Uri.EscapeDataString(tmpAuthenticationString.Trim()) + "/" + Uri.EscapeDataString(_targetFirstName.Trim())
                     + "/" + Uri.EscapeDataString(_targetLastName.Trim()) + "/" + Uri.EscapeDataString(_RecordNumber.Trim());
 
                     Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") + " => Request to get Person information by name");
@@ -231,7 +231,7 @@ namespace SelbeNex
                     throw new Exception("No target first name and last name !!!");
                 }
 
-                request = (HttpWebRequest)WebRequest.Create(tmpRequestAuthorize_ENCRYPT);
+                request = (HttpWebRequest)WebRequest.Create(tmpRequestURI);
 
                 // Get Response
                 logStepInfo = "Get personal information (Description) -> get response" + logStepInfo;
@@ -329,7 +329,7 @@ namespace SelbeNex
                     returnResult.pid = jsonResponse.pid.Trim();
                     returnResult.recordNumber = jsonResponse.recordNumber.Trim();
                     returnResult.totalRecord = jsonResponse.totalRecord.Trim();
-                    returnResult.TKEY = tmpRequestAuthorize_RANDOM.Trim();
+                    returnResult.TKEY = tmpAuthenticationString.Trim();
                     returnResult.OfficerPID = tmpOfficePID.Trim();
                     returnResult.OfficerCID = tmpOfficeCID.Trim();
 
@@ -343,7 +343,7 @@ namespace SelbeNex
 
                 returnResult.code = "1";
                 returnResult.message = ex.Message;
-                returnResult.TKEY = tmpRequestAuthorize_RANDOM.Trim();
+                returnResult.TKEY = tmpAuthenticationString.Trim();
                 returnResult.OfficerPID = tmpOfficePID?.Trim();
                 returnResult.OfficerCID = tmpOfficeCID?.Trim();
             }
